@@ -1,0 +1,8 @@
+using System.DirectoryServices.AccountManagement;
+using System.Data.SqlClient;
+namespace SecManSrv
+{
+    partial class SecManDb
+    {
+    }
+}
