@@ -31,7 +31,7 @@ namespace SecManSrv
 
                 if (!objRecordset.EOF)
                 {
-                    if (objRecordset.Fields[0].Value == DBNull.Value)
+                    if (DBNull.Value.Equals(objRecordset.Fields[0].Value))
                     {
                         ;
                     }

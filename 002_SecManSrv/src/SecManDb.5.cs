@@ -132,7 +132,7 @@ namespace SecManSrv
                 // Only the first matching row is read.
                 if (!rs.EOF)
                 {
-                    if (rs.Fields["Id"].Value != DBNull.Value)
+                    if (!DBNull.Value.Equals(rs.Fields["Id"].Value))
                         iRetVal = Convert.ToInt64(rs.Fields["Id"].Value);
                 }
                 rs.Close();
