@@ -77,7 +77,7 @@ namespace SecManSrv
 
                 while (!objRecordset.EOF)
                 {
-                    if (objRecordset.Fields["Value"].Value != DBNull.Value && objRecordset.Fields["Name"].Value != DBNull.Value)
+                    if (!DBNull.Value.Equals(objRecordset.Fields["Value"].Value) && !DBNull.Value.Equals(objRecordset.Fields["Name"].Value))
                     {
                         string sValue = objRecordset.Fields["Value"].Value.ToString().Trim();
                         string sPropName = objRecordset.Fields["Name"].Value.ToString().Trim();
@@ -179,7 +179,7 @@ namespace SecManSrv
 
                 while (!objRecordset.EOF)
                 {
-                    if (objRecordset.Fields["Password"].Value != DBNull.Value)
+                    if (!DBNull.Value.Equals(objRecordset.Fields["Password"].Value))
                     {
                         if (DecryptPassword(objUser.UserId, objRecordset.Fields["Password"].Value) == objUser.Password)
                         { 

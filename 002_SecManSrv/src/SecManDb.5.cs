@@ -15,8 +15,7 @@ namespace SecManSrv
             int iRetVal = 0;
             String sDbVersion = "";
 
-            ADODB.Command Cmd = (ADODB.Command)System.Activator.CreateInstance(
-                Marshal.GetTypeFromCLSID(new Guid("00000507-0000-0010-8000-00AA006D2EA4")));
+            ADODB.Command Cmd = new ADODB.Command();
             Cmd.ActiveConnection = Connection;
             Cmd.CommandType = ADODB.CommandTypeEnum.adCmdText;
 
@@ -32,7 +31,7 @@ namespace SecManSrv
             // With no DBVersion row the version stays empty and goes to the parser as "".
             if (!Definitions.EOF)
             {
-                if (Definitions.Fields["ConfigData"].Value != DBNull.Value)
+                if (!DBNull.Value.Equals(Definitions.Fields["ConfigData"].Value))
                     sDbVersion = Definitions.Fields["ConfigData"].Value.ToString();
             }
 

@@ -9,6 +9,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Runtime.InteropServices;
 using System.Text;
 using System.Text.RegularExpressions;
 using Mono.Data.Sqlite;
@@ -34,7 +35,19 @@ namespace ADODB
     {
     }
 
-    public class Connection
+    /// <summary>An interface with a class behind it, as in ADO, so that it passes to native code as a COM object.</summary>
+    [ComImport, Guid("6A1C0F52-3B7D-4E36-9A41-2C0B9E1D7F10"), CoClass(typeof(ConnectionClass))]
+    public interface Connection
+    {
+        Properties Properties { get; }
+        void Open(string ConnectionString, object UserID, object Password, int Options);
+        void Close();
+        int BeginTrans();
+        void CommitTrans();
+        void RollbackTrans();
+    }
+
+    public class ConnectionClass : Connection
     {
         private static readonly Regex s_rxToken = new Regex("\"([^\"]*)\"|'(?:[^']|'')*'|\\[([^\\]]*)\\]");
         private SqliteConnection m_cn;
@@ -260,11 +273,11 @@ namespace ADODB
         public Recordset Execute(out object RecordsAffected, object Parameters = null, int Options = -1)
         {
             Recordset rs = new Recordset();
-            using (SqliteDataReader rdr = ActiveConnection.Execute(CommandText, this.Parameters))
+            using (SqliteDataReader rdr = ((ConnectionClass)ActiveConnection).Execute(CommandText, this.Parameters))
             {
                 RecordsAffected = rdr.RecordsAffected;
                 if (rdr.FieldCount > 0)
-                    rs.Load(ActiveConnection, rdr, null, LockTypeEnum.adLockOptimistic);
+                    rs.Load((ConnectionClass)ActiveConnection, rdr, null, LockTypeEnum.adLockOptimistic);
             }
             return rs;
         }
@@ -339,7 +352,7 @@ namespace ADODB
         internal List<string> m_listNames = new List<string>();
         private List<Row> m_listRows;
         private int m_iPos;
-        private Connection m_cn;
+        private ConnectionClass m_cn;
         private string m_sTable;
         private LockTypeEnum m_eLockType;
         private object[] m_EditValues;
@@ -373,11 +386,11 @@ namespace ADODB
                 sTable = mTable.Groups[1].Value;
                 sSql = "SELECT rowid, * FROM [" + sTable + "]";
             }
-            using (SqliteDataReader rdr = ActiveConnection.Execute(sSql, null))
-                Load(ActiveConnection, rdr, sTable, LockType);
+            using (SqliteDataReader rdr = ((ConnectionClass)ActiveConnection).Execute(sSql, null))
+                Load((ConnectionClass)ActiveConnection, rdr, sTable, LockType);
         }
 
-        internal void Load(Connection cn, SqliteDataReader rdr, string sTable, LockTypeEnum eLockType)
+        internal void Load(ConnectionClass cn, SqliteDataReader rdr, string sTable, LockTypeEnum eLockType)
         {
             m_cn = cn;
             m_sTable = sTable;
