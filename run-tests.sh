@@ -4,6 +4,7 @@ set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 bash stubs/native/build.sh || exit 1
+bash stubs/ldap/start-slapd.sh || exit 1
 for p in 002_SecManSrv/src 002_SecManSrv/tests 001_SecManActiveDirectoryControl/src 001_SecManActiveDirectoryControl/tests 001_SecManActiveDirectoryControl/example; do
   [ -d "$p" ] || continue
   dotnet build "$p" -nologo -v q || exit 1

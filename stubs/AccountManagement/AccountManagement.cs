@@ -95,15 +95,14 @@ namespace System.DirectoryServices.AccountManagement
         /// <summary>Finds a group by its sAMAccountName, common name or distinguished name; null if none.</summary>
         public static GroupPrincipal FindByIdentity(PrincipalContext context, string identityValue)
         {
-            using (DirectorySearcher objSearcher = new DirectorySearcher(context.GetEntry(null)))
-            {
-                string sValue = identityValue.Replace("\\", "\\5c").Replace("*", "\\2a").Replace("(", "\\28").Replace(")", "\\29");
-                objSearcher.Filter = "(&(objectCategory=group)(|(sAMAccountName=" + sValue + ")(cn=" + sValue + ")(distinguishedName=" + sValue + ")))";
-                SearchResult objResult = objSearcher.FindOne();
-                if (objResult == null)
-                    return null;
-                return new GroupPrincipal { m_objContext = context, m_objEntry = objResult.GetDirectoryEntry() };
-            }
+            // The searcher is left open: under Mono the entries it finds share its connection.
+            DirectorySearcher objSearcher = new DirectorySearcher(context.GetEntry(null));
+            string sValue = identityValue.Replace("\\", "\\5c").Replace("*", "\\2a").Replace("(", "\\28").Replace(")", "\\29");
+            objSearcher.Filter = "(&(objectCategory=group)(|(sAMAccountName=" + sValue + ")(cn=" + sValue + ")(distinguishedName=" + sValue + ")))";
+            SearchResult objResult = objSearcher.FindOne();
+            if (objResult == null)
+                return null;
+            return new GroupPrincipal { m_objContext = context, m_objEntry = objResult.GetDirectoryEntry() };
         }
 
         /// <summary>The users of the group; recursive also takes the users of the groups within it.</summary>
