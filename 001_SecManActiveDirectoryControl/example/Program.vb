@@ -1,9 +1,9 @@
 ' Example host: one form holding both controls, filled through their public members.
-' Arguments: domain (host/base DN), user and password; the README's command gives the test directory's.
+' Arguments: domain (the directory's host), user and password; the README's command gives the test directory's.
 Module Program
 
     Sub Main(ByVal args() As String)
-        Dim sDomain As String = If(args.Length > 0, args(0), "localhost/dc=secman,dc=test")
+        Dim sDomain As String = If(args.Length > 0, args(0), "localhost")
         Dim sUserId As String = If(args.Length > 1, args(1), "")
         Dim sPassword As String = If(args.Length > 2, args(2), "")
 

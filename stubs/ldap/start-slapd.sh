@@ -13,6 +13,7 @@ include /etc/ldap/schema/cosine.schema
 include /etc/ldap/schema/inetorgperson.schema
 include $here/ad.schema
 pidfile $run/slapd.pid
+defaultsearchbase "DC=secman,DC=test"
 modulepath /usr/lib/ldap
 moduleload back_mdb
 database mdb
