@@ -58,6 +58,7 @@ Partial Class formImportADusers
     '
     'DirectorySearcher1
     '
+    Me.DirectorySearcher1.Asynchronous = True
     Me.DirectorySearcher1.ClientTimeout = System.TimeSpan.Parse("-00:00:01")
     Me.DirectorySearcher1.ServerPageTimeLimit = System.TimeSpan.Parse("-00:00:01")
     Me.DirectorySearcher1.ServerTimeLimit = System.TimeSpan.Parse("-00:00:01")

@@ -146,6 +146,7 @@ Namespace System.DirectoryServices
         Public Property SearchRoot As DirectoryEntry
         Public Property Filter As String = "(objectClass=*)"
         Public ReadOnly Property PropertiesToLoad As New StringCollection
+        Public Property Asynchronous As Boolean
         Public Property ClientTimeout As TimeSpan
         Public Property ServerPageTimeLimit As TimeSpan
         Public Property ServerTimeLimit As TimeSpan
