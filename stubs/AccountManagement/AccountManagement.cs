@@ -61,7 +61,21 @@ namespace System.DirectoryServices.AccountManagement
 
         public void Dispose()
         {
-            m_objEntry.Dispose();
+            Close(m_objEntry);
+        }
+
+        /// <summary>Closes the connection of an entry or a searcher. Mono's LDAP library throws a
+        /// NullReferenceException now and then when its reader thread stops while it closes; the
+        /// socket is closed by then, so the fault is dropped.</summary>
+        internal static void Close(IDisposable objLdap)
+        {
+            try
+            {
+                objLdap.Dispose();
+            }
+            catch (NullReferenceException)
+            {
+            }
         }
     }
 
@@ -101,7 +115,10 @@ namespace System.DirectoryServices.AccountManagement
             objSearcher.Filter = "(&(objectCategory=group)(|(sAMAccountName=" + sValue + ")(cn=" + sValue + ")(distinguishedName=" + sValue + ")))";
             SearchResult objResult = objSearcher.FindOne();
             if (objResult == null)
+            {
+                Close(objSearcher);
                 return null;
+            }
             return new GroupPrincipal { m_objContext = context, m_objEntry = objResult.GetDirectoryEntry() };
         }
 
@@ -128,7 +145,10 @@ namespace System.DirectoryServices.AccountManagement
                 {
                     GroupPrincipal objSubGroup = new GroupPrincipal { m_objContext = m_objContext, m_objEntry = objEntry };
                     if (boolRecursive)
+                    {
                         AddMembers(objSubGroup, true, listMembers, setSeen);
+                        objSubGroup.Dispose();
+                    }
                     else
                         listMembers.Add(objSubGroup);
                 }

@@ -77,7 +77,7 @@ Namespace System.DirectoryServices
                 Try
                     m_objEntry = objConnection.Read(m_sDn)
                 Finally
-                    objConnection.Disconnect()
+                    Disconnect(objConnection)
                 End Try
             End If
             Return m_objEntry
@@ -95,6 +95,16 @@ Namespace System.DirectoryServices
             End Try
             Return objConnection
         End Function
+
+        ''' <summary>Closes a connection. Novell.Directory.Ldap throws a NullReferenceException now and
+        ''' then when its reader thread stops while it closes; the socket is closed by then, so the
+        ''' fault is dropped.</summary>
+        Friend Shared Sub Disconnect(ByVal objConnection As LdapConnection)
+            Try
+                objConnection.Disconnect()
+            Catch ex As NullReferenceException
+            End Try
+        End Sub
 
     End Class
 
@@ -169,7 +179,7 @@ Namespace System.DirectoryServices
                     objResults.Add(New SearchResult(SearchRoot, objSearch.next()))
                 End While
             Finally
-                objConnection.Disconnect()
+                DirectoryEntry.Disconnect(objConnection)
             End Try
             Return New SearchResultCollection(objResults)
         End Function
