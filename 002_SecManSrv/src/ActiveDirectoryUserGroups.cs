@@ -329,9 +329,12 @@ namespace SecManSrv
                                                 // Get member
                                                 using (Principal objPrincipal = objMembers.ElementAt(i))
                                                 {
-                                                    // Convert to a user member
-                                                    using (UserPrincipal objUser = (UserPrincipal)objPrincipal)
+                                                    // Convert to a user member; other members, such as
+                                                    // computer accounts, are skipped
+                                                    using (UserPrincipal objUser = objPrincipal as UserPrincipal)
                                                     {
+                                                        if (objUser == null)
+                                                            continue;
                                                         // Add the user
                                                         User objDBUser = new User();
 
@@ -693,7 +696,7 @@ namespace SecManSrv
         }
 
         /// <summary>
-        /// Returns false for an id that has no user record.
+        /// Returns false for an id that has no user record or whose record cannot be loaded.
         /// </summary>
         private bool UserIsRetired(string sUserId)
         {
@@ -704,7 +707,8 @@ namespace SecManSrv
             {
                 User objUser = m_objMstSecManDb.GetUser(lUserIdId);
 
-                boolResult = objUser.Retired;
+                if (objUser != null)
+                    boolResult = objUser.Retired;
             }
 
             return boolResult;
@@ -999,7 +1003,7 @@ namespace SecManSrv
                 if (string.Compare(objADUser.UserId, "ESDataSrv", true) == 0)
                 {
                     boolOKToAddUser = false;
-                    sMsgs.Add("Failed to add user 'ESDataSrv': Reserved name");
+                    m_objLog.LogMsg("Failed to add user 'ESDataSrv': Reserved name");
                 }
                 else if (string.Compare(objADUser.UserId, "Logged Out", true) == 0)
                 {

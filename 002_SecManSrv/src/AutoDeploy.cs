@@ -238,6 +238,7 @@ namespace SecManSrv
 							// time is retried.
 							SetContinueDeployment(objSecurityItem.Type, objSecurityItem.Name, true);
 							s = "";
+							l = 0;
 							try
 							{
 								switch (objSecurityItem.Type)
@@ -377,6 +378,7 @@ namespace SecManSrv
 							ContinueDeployment(objSecurityItem.Type, objSecurityItem.Name) == true)
 						{
 							s = "";
+							l = 0;
 							try
 							{
 								switch (objSecurityItem.Type)
@@ -494,6 +496,7 @@ namespace SecManSrv
 							catch (Exception ex)
 							{
 								s = "Failed to communicate to security item " + objSecurityItem.Name + ": " + ex.Message;
+								l = -1;
 							}
 							if (l < 0)
 							{
@@ -520,6 +523,7 @@ namespace SecManSrv
 							objSecurityItem.OperationalRevision != 0)
 						{
 							s = "";
+							l = 0;
 							try
 							{
 								switch (objSecurityItem.Type)
@@ -593,6 +597,7 @@ namespace SecManSrv
 							catch (Exception ex)
 							{
 								s = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + ex.Message;
+								l = -1;
 							}
 							if (l < 0)
 							{

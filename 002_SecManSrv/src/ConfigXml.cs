@@ -310,6 +310,7 @@ namespace SecManSrv
 
                                         // Save file with new nodes
                                         objDoc.Save(m_sConfigXmllFilePath);
+                                        m_dtConfigXmlLastWriteTimeUtc = File.GetLastWriteTimeUtc(m_sConfigXmllFilePath);
 
 
                                     }

@@ -60,7 +60,7 @@ namespace SecManSrv
 
         public void Clear()
         {
-            m_BufferMutex.WaitOne();
+            try { m_BufferMutex.WaitOne(); } catch (System.Threading.AbandonedMutexException) { }
 
             // The buffer goes back to 100 slots, and later growth doubles it again from that size.
             m_Buffer = new string[100];
@@ -81,7 +81,7 @@ namespace SecManSrv
         {
             // Mutex is recursive within a thread, so LogPrefixedMsg can call this while it already
             // holds the mutex.
-            m_BufferMutex.WaitOne();
+            try { m_BufferMutex.WaitOne(); } catch (System.Threading.AbandonedMutexException) { }
 
             m_Buffer = new string[100];
             m_iCount = 0;
@@ -91,7 +91,7 @@ namespace SecManSrv
             {
                 if (File.Exists(m_sLogFilePath))
                 {
-                    using (StreamReader sr = new StreamReader(m_sLogFilePath))
+                    using (StreamReader sr = new StreamReader(m_sLogFilePath, m_Encoding))
                     {
                         string line;
                         while ((line = sr.ReadLine()) != null)
@@ -119,7 +119,8 @@ namespace SecManSrv
 
         private void LogPrefixedMsg(string sMsg, bool boolTimeStamp)
         {
-            m_BufferMutex.WaitOne();
+            // A mutex abandoned by a process that ended while holding it is acquired all the same.
+            try { m_BufferMutex.WaitOne(); } catch (System.Threading.AbandonedMutexException) { }
 
             try
             {

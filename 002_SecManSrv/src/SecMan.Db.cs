@@ -53,6 +53,7 @@ namespace SecManSrv
         public User GetUser(Int64 lUserIdId)
         {
             User objUser = new User(lUserIdId);
+            ADODB.Recordset objRecordset = null;
 
             try
             {
@@ -68,7 +69,7 @@ namespace SecManSrv
 
                 objCommand.CommandText = sSql;
                 dynamic recordsAffected = 0;
-                ADODB.Recordset objRecordset = objCommand.Execute(out recordsAffected, Type.Missing, -1);
+                objRecordset = objCommand.Execute(out recordsAffected, Type.Missing, -1);
 
                 if (!objRecordset.BOF && !objRecordset.EOF)
                 {
@@ -136,8 +137,11 @@ namespace SecManSrv
                 objUser.Password = DecryptPassword(objUser.UserId, objUser.EncryptedPassword);
                 objUser.RemotePassword = DecryptPassword(objUser.UserId, objUser.EncryptedRemotePassword);
             }
-            catch
+            catch (Exception e)
             {
+                m_objLog.LogMsg("EXCEPTION GetUser: " + e.Message);
+                if (objRecordset != null && objRecordset.State != 0)
+                    objRecordset.Close();
                 objUser = null;
             }
 

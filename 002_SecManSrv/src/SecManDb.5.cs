@@ -28,7 +28,7 @@ namespace SecManSrv
             if (!Definitions.BOF && !Definitions.EOF)
                 Definitions.MoveFirst();
 
-            // With no DBVersion row the version stays empty and goes to the parser as "".
+            // With no DBVersion row the version stays empty, which counts as too old.
             if (!Definitions.EOF)
             {
                 if (!DBNull.Value.Equals(Definitions.Fields["ConfigData"].Value))
@@ -38,8 +38,9 @@ namespace SecManSrv
             Definitions.Close();
 
             // Major counts millions and minor counts ten-thousands, so "1.10.1" gives 1100001. A
-            // major-only "1" gives 1000000.
-            Int64 iVerFormatted = ParseDBVersion(sDbVersion);
+            // major-only "1" gives 1000000, and an empty or non-numeric version gives 0.
+            Int64 iVerFormatted = 0;
+            try { iVerFormatted = ParseDBVersion(sDbVersion); } catch (FormatException) { }
             // The supported range runs from 1.10.1 inclusive up to 1.20.0 exclusive. 0 means
             // supported, -2 means the database is too old, -1 means it is too new.
             long iVerMin = 1100001;
@@ -138,7 +139,7 @@ namespace SecManSrv
             }
             catch (Exception ex)
             {
-                String strErr = ex.Message;
+                m_objLog.LogMsg("EXCEPTION GetPropertyDefId: " + ex.Message);
             }
 
             return iRetVal;

@@ -143,14 +143,13 @@ namespace SecManSrv
             m_cnLock.Close();
             m_cnLock = null;
           }
-
+          boolRetVal = true;
         }
         catch (Exception ex)
         {
           m_objLog.LogMsg("EXCEPTION Lock::Delete: " + ex.Message);
         }
 
-        // The result is always false, even when deletion succeeds.
         return boolRetVal;
       }
 

@@ -350,9 +350,11 @@ namespace SecManSrv
             if (iId >= 0)
             {
                 sRet = sAddr.Substring(iId + sSearchFor.Length);
-                // The value ends where the same marker occurs again, or at the end of the string
-                // if it doesn't. If the marker is never found, the result is "".
-                iId = sRet.IndexOf(sSearchFor, StringComparison.CurrentCultureIgnoreCase);
+                // The value ends where the next "/<param> =" marker starts, or at the end of the
+                // string if there is none. If the marker is never found, the result is "".
+                iId = sRet.IndexOf(" =");
+                if (iId >= 0)
+                    iId = sRet.LastIndexOf('/', iId);
                 if (iId >= 0)
                 {
                     sRet = sRet.Substring(0, iId);

@@ -119,8 +119,9 @@ namespace SecManSrv
         {
             int retVal = ErrCode_GeneralError;
             int iRetVal;
-            SecManDb objSlvSecManDb;
-            SecManDb objMstSecManDb;
+            SecManDb objSlvSecManDb = null;
+            SecManDb objMstSecManDb = null;
+            bool boolInTrans = false;
             int iRevisionDB;
 
             iConfigurationRevision = -1;
@@ -209,6 +210,7 @@ namespace SecManSrv
                         // committed before the deployed path is reopened, so the read that follows
                         // can see it.
                         m_objMstSecManDb.BeginTrans();
+                        boolInTrans = true;
 
                         cmd = new Command();
                         cmd.ActiveConnection = m_objMstSecManDb.Connection;
@@ -219,6 +221,7 @@ namespace SecManSrv
                         cmd.Execute(out nRcds2, System.Type.Missing, (int)CommandTypeEnum.adCmdUnspecified);
 
                         m_objMstSecManDb.CommitTrans();
+                        boolInTrans = false;
 
                         // The deployed file is reopened through a second connection and its stamp
                         // is read again. If it equals the value just written to the master, the
@@ -294,6 +297,13 @@ namespace SecManSrv
             } // try
             catch 
             {
+                // The master's transaction is rolled back and both connections to the copy closed.
+                if (boolInTrans)
+                    m_objMstSecManDb.RollbackTrans();
+                if (objMstSecManDb != null)
+                    objMstSecManDb.Close();
+                if (objSlvSecManDb != null)
+                    objSlvSecManDb.Close();
                 // Any exception resets all out values to their "unknown" defaults so callers never
                 // see partly filled results.
                 iConfigurationRevision = -1;
@@ -306,7 +316,7 @@ namespace SecManSrv
         public int SecManDb_Reconcile(SecurityItem objSecurityItem)
         {
             int retVal = ErrCode_GeneralError;
-            SecManDb objSlvSecManDb;
+            SecManDb objSlvSecManDb = null;
 
             try
             {
@@ -357,8 +367,8 @@ namespace SecManSrv
                         {
                             retVal = ErrCode_FailOpenSecManDB;
                         }
-                        // The lock is released on every path that reached this block except an
-                        // exception. The catch below returns without releasing it.
+                        // The lock is released on every path that reached this block; after an
+                        // exception the catch below releases it.
                         m_objMstSecManDb.ReleaseLock("Exclusive");
                     } // if (m_objMstSecManDb.GetLock("Exclusive", 0))
                 }
@@ -371,6 +381,9 @@ namespace SecManSrv
             }
             catch
             {
+                if (objSlvSecManDb != null)
+                    objSlvSecManDb.Close();
+                m_objMstSecManDb.ReleaseLock("Exclusive");
             }
             return retVal;
         } // SecManDb_Reconcile()
@@ -379,6 +392,7 @@ namespace SecManSrv
             string sAuthUserId, string sAuthPassword)
         {
             int retVal = ErrCode_GeneralError;
+            Recordset rsUsers = null;
 
             try
             {
@@ -419,7 +433,7 @@ namespace SecManSrv
                         sSQL += "WHERE (((SecurityItems.Id)=[SecurityItemIdParam]));";
                         cmd.CommandText = sSQL;
                         nRcds = 0;
-                        Recordset rsUsers = cmd.Execute(out nRcds, System.Type.Missing, (int)CommandTypeEnum.adCmdUnspecified);
+                        rsUsers = cmd.Execute(out nRcds, System.Type.Missing, (int)CommandTypeEnum.adCmdUnspecified);
                         if ((rsUsers.BOF == false) && (rsUsers.EOF == false))
                             rsUsers.MoveFirst();
                         while (rsUsers.EOF == false)
@@ -480,6 +494,9 @@ namespace SecManSrv
             }
             catch
             {
+                if (rsUsers != null && rsUsers.State != 0)
+                    rsUsers.Close();
+                m_objMstSecManDb.ReleaseLock("Exclusive");
             }
 
             return retVal;
@@ -528,15 +545,16 @@ namespace SecManSrv
                 nRcds = 0;
                 cmd.Execute(out nRcds, System.Type.Missing, (int)CommandTypeEnum.adCmdUnspecified);
             }
-            catch
+            catch (Exception e)
             {
+                m_objLog.LogMsg("EXCEPTION UpdateDeployedUserProperty: " + e.Message);
             }
         } // UpdateDeployedUserProperty()
 
         /// <summary>
         /// Returns 0 only when the destination folder exists, the exclusive lock was taken and the
         /// copy succeeded. File.Copy does not overwrite, so an existing file at the destination
-        /// ends in the catch.
+        /// ends in the catch, which releases the lock.
         /// </summary>
         private int CopyMstSecManDbToFolder(string sDestFolderPath)
         {
@@ -550,8 +568,6 @@ namespace SecManSrv
                         System.IO.File.Copy(m_objMstSecManDb.SecManDbUjxPath,
                             System.IO.Path.Combine(sDestFolderPath, System.IO.Path.GetFileName(m_objMstSecManDb.SecManDbUjxPath)));
                         iRtnCd = 0;
-                        // The lock is released only after a successful copy. If File.Copy throws,
-                        // control goes to the catch with the lock still held.
                         m_objMstSecManDb.ReleaseLock("Exclusive");
                     }
                 }
@@ -559,6 +575,7 @@ namespace SecManSrv
             catch (Exception e)
             {
                 m_objLog.LogMsg("Failed to copy " + m_objMstSecManDb.SecManDbUjxPath + " to " + sDestFolderPath + ": " + e.Message);
+                m_objMstSecManDb.ReleaseLock("Exclusive");
             }
             return iRtnCd;
         }
@@ -1014,7 +1031,7 @@ namespace SecManSrv
 
         /// <summary>
         /// Tables are treated as compatible only when their column counts are equal and their names
-        /// match position by position over the loop's range.
+        /// match position by position.
         /// </summary>
         bool CheckColumns(Recordset rs1, Recordset rs2)
         {
@@ -1026,7 +1043,7 @@ namespace SecManSrv
                 }
                 else
                 {
-                    for (int jj=0; jj<rs1.Fields.Count-1; jj++)
+                    for (int jj=0; jj<rs1.Fields.Count; jj++)
                     {
                         if (rs1.Fields[jj].Name != rs2.Fields[jj].Name)
                         {

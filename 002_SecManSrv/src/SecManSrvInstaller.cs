@@ -90,15 +90,17 @@ namespace SecManSrv
           // Service can be run by LocalSystem account, in which case we need to enable /interact with desktop/; this
           // cannot be set using Visual Studio, so we must use the service manager WMI interface as follows.
           //
-          ManagementObject managementObject = new ManagementObject("WIN32_Service.Name='SecMan'");
-          // The sixth argument of Change is DesktopInteract; every null leaves its setting
-          // unchanged.
-          Object[] methodParameters = { null, null, null, null, null, true, null, null, null, null, null };
-          Object result = managementObject.InvokeMethod("Change", methodParameters);
-          // Change returns 0 on success; any other value fails the install.
-          if (Convert.ToInt32(result.ToString()) != 0)
+          using (ManagementObject managementObject = new ManagementObject("WIN32_Service.Name='SecMan'"))
           {
-            throw new Exception(String.Format("Failed to set Interact with Desktop (code={0})", result));
+            // The sixth argument of Change is DesktopInteract; every null leaves its setting
+            // unchanged.
+            Object[] methodParameters = { null, null, null, null, null, true, null, null, null, null, null };
+            Object result = managementObject.InvokeMethod("Change", methodParameters);
+            // Change returns 0 on success; any other value fails the install.
+            if (Convert.ToInt32(result.ToString()) != 0)
+            {
+              throw new Exception(String.Format("Failed to set Interact with Desktop (code={0})", result));
+            }
           }
         }
       }

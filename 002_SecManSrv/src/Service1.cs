@@ -40,6 +40,7 @@ namespace SecManSrv {
 
         /// <summary>When implemented in a derived class, executes when a Stop command is sent to the service by the Service Control Manager (SCM). Specifies actions to take when a service stops running.</summary>
         protected override void OnStop() {
+            m_tUpdate.Stop();
             if (m_objAutoDeploy != null) {
                 m_objAutoDeploy.Unload();
             }
@@ -49,7 +50,7 @@ namespace SecManSrv {
         private void Update_Tick(object sender, System.Timers.ElapsedEventArgs e) {
             try {
                 // Stopping the timer keeps a slow deployment or directory pass from overlapping
-                // the next one-second tick. The timer is started again once the pass finishes.
+                // the next one-second tick. The timer is started again once the pass finishes or fails.
                 m_tUpdate.Stop();
                 bool AnyDatabaseChanged = false;
                 // The revision is read at most once a minute. The first tick reads it right away
@@ -89,6 +90,7 @@ namespace SecManSrv {
             }
             catch (System.Exception ex) {
                 m_objLog.LogMsg("EXCEPTION Update_Tick: " + ex.Message);
+                m_tUpdate.Start();
             }
         }
         #endregion

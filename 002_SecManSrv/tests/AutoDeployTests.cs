@@ -61,5 +61,25 @@ namespace SecManSrv.Tests
             Assert.IsTrue(history.Any(s => s.EndsWith("(S) Downloaded revision 2 to Eycon1")), string.Join("\n", history));
             Assert.IsTrue(history.Any(s => s.EndsWith("(S) T800: item 3 holds revision 2")), string.Join("\n", history));
         }
+
+        [Test]
+        public void FailedReconcileLeavesTheMasterUnlocked()
+        {
+            const string sLoginAttempts = "UPDATE UserProperties SET Value = '{0}' WHERE PropertyDefId = (SELECT Id FROM PropertyDefs WHERE Name = 'Login attempts');";
+            TestDb.Execute(m_objDb.SecManDbUjxPath, "INSERT INTO UserIds (Id, UserId) VALUES (5, 'ann');" +
+                "INSERT INTO UserProperties (UserIdId, PropertyDefId, Value, UpdateTime) SELECT 5, Id, DefaultValue, 0 FROM qSMUserPropertyDefs;" +
+                string.Format(sLoginAttempts, ""));
+            AutoDeploy objAutoDeploy = new AutoDeploy(m_objLog, m_objAuditTrail, m_objDb);
+            objAutoDeploy.Update();
+            // The copy counts failed logins of its own, which the master's empty count cannot be compared with.
+            TestDb.Execute(Path.Combine(m_sFolder, "Slave", "SecManDb.ujx"), string.Format(sLoginAttempts, "3") + "UPDATE Configuration SET DbSequenceNumber = DbSequenceNumber + 1;");
+            objAutoDeploy.Update();
+            objAutoDeploy.Unload();
+
+            SecManDb objOther = new SecManDb(m_objLog);
+            Assert.IsTrue(objOther.Open(m_objDb.SecManDbUjxPath));
+            Assert.IsTrue(objOther.GetLock("Exclusive", 0), "the master's exclusive lock is released");
+            objOther.Close();
+        }
     }
 }

@@ -16,7 +16,7 @@ namespace SecManSrv.Tests
             m_objDb = new SecManDb(m_objLog);
             string sPath = TestDb.Create(TestDb.Folder("SecManDb"),
                 "INSERT INTO SecurityZones (Id, SecurityZone, DeploymentComputer) VALUES (1, 'Zone', '');" +
-                "INSERT INTO SecurityItems VALUES (7, 'Review S/W', 'PC7', '/Security Db path = C:\\Data\\Slave\\SecManDb.ujx', 1, 3, 0, 2);" +
+                "INSERT INTO SecurityItems VALUES (7, 'Review S/W', 'PC7', '/Security Db path = C:\\Data\\Slave\\SecManDb.ujx /Computer name = PC7', 1, 3, 0, 2);" +
                 "INSERT INTO SecurityZoneSecurityItemMap VALUES (1, 7);" +
                 "INSERT INTO UserIds (Id, UserId) VALUES (5, 'ann');" +
                 "INSERT INTO UserProperties (UserIdId, PropertyDefId, Value, UpdateTime) SELECT 5, Id, DefaultValue, 0 FROM qSMUserPropertyDefs;");

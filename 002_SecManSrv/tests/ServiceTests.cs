@@ -89,6 +89,17 @@ namespace SecManSrv.Tests
             Assert.IsTrue(objLog.LogNewMsg("Test", 1, sMsg));
             Assert.IsFalse(objLog.LogNewMsg("Test", 3, ""));
             Assert.AreEqual(3, File.ReadAllText(s_sLogFile).Split(new[] { sMsg }, StringSplitOptions.None).Length - 1);
+
+            Thread objThread = new Thread(() => new Mutex(false, "SecManLog").WaitOne());
+            objThread.Start();
+            objThread.Join();
+            objLog.LogMsg("after an abandoned mutex " + sMsg);
+            StringAssert.Contains("after an abandoned mutex " + sMsg, File.ReadAllText(s_sLogFile));
+            bool boolReleased = false;
+            objThread = new Thread(() => { Mutex objMutex = new Mutex(false, "SecManLog"); if (boolReleased = objMutex.WaitOne(0)) objMutex.ReleaseMutex(); });
+            objThread.Start();
+            objThread.Join();
+            Assert.IsTrue(boolReleased, "the log releases a mutex it took over");
         }
 
         [Test]

@@ -12,13 +12,18 @@ namespace SecManSrv.Tests
             string sPath = Path.Combine(sFolder, "SecManDb.ujx");
             File.Delete(sPath);
             string sSchema = Path.Combine(Path.GetDirectoryName(typeof(TestDb).Assembly.Location), "SecManDb.sql");
+            Execute(sPath, File.ReadAllText(sSchema) + sExtraSql);
+            return sPath;
+        }
+
+        public static void Execute(string sPath, string sSql)
+        {
             using (SqliteConnection cn = new SqliteConnection("Data Source=" + sPath))
             {
                 cn.Open();
-                using (SqliteCommand cmd = new SqliteCommand(File.ReadAllText(sSchema) + sExtraSql, cn))
+                using (SqliteCommand cmd = new SqliteCommand(sSql, cn))
                     cmd.ExecuteNonQuery();
             }
-            return sPath;
         }
 
         /// <summary>A PC item deploying to sSlaveFolder, a T800 item and the SecMan item whose zone turns the audit trail on.</summary>

@@ -102,6 +102,11 @@ namespace System.DirectoryServices.AccountManagement
         }
     }
 
+    /// <summary>A computer account, which a group can hold beside its users.</summary>
+    public class ComputerPrincipal : Principal
+    {
+    }
+
     public class GroupPrincipal : Principal
     {
         private PrincipalContext m_objContext;
@@ -151,6 +156,10 @@ namespace System.DirectoryServices.AccountManagement
                     }
                     else
                         listMembers.Add(objSubGroup);
+                }
+                else if (string.Compare(sCategory, "computer", true) == 0)
+                {
+                    listMembers.Add(new ComputerPrincipal { m_objEntry = objEntry });
                 }
                 else
                 {
