@@ -379,13 +379,15 @@ Public Class formADGroup
         ' Counts every result, including ones whose processing fails, so the Finally block can
         ' warn about large result sets.
         Dim intCount As Integer = 0
+        Dim groupResults As SearchResultCollection = Nothing
 
         Try
             Dim groupResult As System.DirectoryServices.SearchResult = Nothing
 
             ' Connection and logon errors from the search reach the outer Catch, while an error on
             ' a single group is caught inside, so the loop moves on to the next group.
-            For Each groupResult In directorySearch.FindAll()
+            groupResults = directorySearch.FindAll()
+            For Each groupResult In groupResults
                 intCount += 1
                 Try
 
@@ -427,6 +429,7 @@ Public Class formADGroup
                     ' reports that.
                     dicGroupNames.Add(entry.Guid, entry.Name.Remove(0, 3))
                     dicGroupMembers.Add(entry.Guid, dTableMemberNames)
+                    entry.Dispose()
 
                 Catch ex As Exception
                     ' A failure before the Add calls leaves the group out of both dictionaries.
@@ -462,6 +465,9 @@ Public Class formADGroup
         Finally
             ' SearchFinished runs whichever way the Try ends, including after the outer Catch.
             SearchFinished(searchResults)
+            If groupResults IsNot Nothing Then groupResults.Dispose()
+            directorySearch.Dispose()
+            adEntry.Dispose()
             ' More than 999 results only adds a warning. The groups already gathered are still
             ' shown.
             If intCount > 999 Then

@@ -493,13 +493,15 @@ Public Class formImportADusers
       Dim searchResult As SearchResult = Nothing
       ' The total number of groups in the Active Directory.
       Dim groupCount As Integer = 0
+      Dim searchResults As SearchResultCollection = Nothing
 
       Try
         Dim member As Object
 
         ' After the loop, searchResult holds the last result, or Nothing when FindAll returned
         ' none; the checks below test that value.
-        For Each searchResult In aDirectorySearcher.FindAll
+        searchResults = aDirectorySearcher.FindAll
+        For Each searchResult In searchResults
           groupCount += 1
           ' An error in a single group is reported and skipped so the remaining groups still load.
           ' Such a group is counted in groupCount but gets no dictionary entry.
@@ -546,6 +548,7 @@ Public Class formImportADusers
             ' prefix). The name and the member table share the same Guid key, and a duplicate Guid
             ' makes Add throw into the per-group Catch.
             dicGroupMembers.Add(dataEntry.Guid, groupMembers)
+            dataEntry.Dispose()
 
           Catch ex As Exception
             MsgBox(ex.Message & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation)
@@ -579,6 +582,9 @@ Public Class formImportADusers
         End If
       Finally
         SearchFinished(result)
+        If searchResults IsNot Nothing Then searchResults.Dispose()
+        aDirectorySearcher.Dispose()
+        aDirectoryEntry.Dispose()
         ' No PageSize is set on the searcher, so the directory may return a shortened list, and
         ' from 1000 results on the user is told to narrow the filter. This message appears after
         ' SearchFinished has already filled or reset the lists.
@@ -660,8 +666,9 @@ Public Class formImportADusers
     End Sub
     ''' <summary>
     ''' Returns the form to its just-loaded state: it unbinds both grids and the group combo,
-    ''' disables the list controls and import options, clears the logon and filter text, and puts
-    ''' focus on the domain box.
+    ''' empties the users chosen for import so ReadyToImport is False again, disables the list
+    ''' controls and import options, clears the logon and filter text, and puts focus on the
+    ''' domain box.
     ''' </summary>
     Private Sub ResetInterface()
 
@@ -682,6 +689,8 @@ Public Class formImportADusers
       Me.dataGridViewSearchResults.DataSource = Nothing
       Me.dataGridViewUsersToImport.Enabled = False
       Me.dataGridViewUsersToImport.DataSource = Nothing
+      Me.dtSelectedUsers.Clear()
+      Me.newReadyToImport = False
       Me.btnAdd.Enabled = False
       Me.btnAddAll.Enabled = False
       Me.btnRemove.Enabled = False
@@ -931,6 +940,7 @@ Public Class formImportADusers
           errorMsg += userDataGrid.Cells("Path").Value.ToString
           MsgBox(errorMsg, MsgBoxStyle.Exclamation)
         End If
+        tempUser.Dispose()
 
       Next
 

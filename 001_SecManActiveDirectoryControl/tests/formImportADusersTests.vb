@@ -57,4 +57,29 @@ Public Class formImportADusersTests
         End Using
     End Sub
 
+    ''' <summary>A search that finds nothing shows a message box, which the timer closes, and resets the form.</summary>
+    <Test>
+    Public Sub SearchThatFindsNothingEmptiesTheImportList()
+        Using objForm As New Form, objControl As New formImportADusers(), objTimer As New Timer()
+            objForm.Controls.Add(objControl)
+            objForm.Show()
+            AddHandler objTimer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot objForm).ToList().ForEach(Sub(f) f.Close())
+            objTimer.Interval = 200
+            objTimer.Start()
+            For Each sFilter As String In {"Operators", "Nobody", "Engineers"}
+                formADGroupTests.Find(Of TextBox)(objControl, "txtDomain").Text = formADGroupTests.Domain
+                formADGroupTests.Find(Of TextBox)(objControl, "txtUsername").Text = formADGroupTests.UserId
+                formADGroupTests.Find(Of TextBox)(objControl, "txtPassword").Text = formADGroupTests.Password
+                formADGroupTests.Find(Of TextBox)(objControl, "txtFilter").Text = sFilter
+                formADGroupTests.Find(Of Button)(objControl, "btnConnect").PerformClick()
+                If sFilter = "Nobody" Then
+                    Assert.IsFalse(objControl.ReadyToImport)
+                Else
+                    formADGroupTests.Find(Of Button)(objControl, "btnAddAll").PerformClick()
+                End If
+            Next
+            Assert.AreEqual({{"Ann Smith", "ann"}}, objControl.strUsersToImport)
+        End Using
+    End Sub
+
 End Class

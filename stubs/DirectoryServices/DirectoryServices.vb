@@ -14,6 +14,7 @@ Imports Novell.Directory.Ldap
 Namespace System.DirectoryServices
 
     Public Class DirectoryEntry
+        Inherits Component
 
         Private m_sHost As String
         Private m_iPort As Integer = 389
@@ -188,9 +189,14 @@ Namespace System.DirectoryServices
 
     Public Class SearchResultCollection
         Inherits ReadOnlyCollection(Of SearchResult)
+        Implements IDisposable
 
         Friend Sub New(ByVal objResults As IList(Of SearchResult))
             MyBase.New(objResults)
+        End Sub
+
+        ''' <summary>Holds nothing open: each search closes its connection once its results are read.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
     End Class
