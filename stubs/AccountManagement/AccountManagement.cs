@@ -64,11 +64,17 @@ namespace System.DirectoryServices.AccountManagement
             Close(m_objEntry);
         }
 
-        /// <summary>Closes the connection of an entry or a searcher. Mono's LDAP library throws a
-        /// NullReferenceException now and then when its reader thread stops while it closes; the
-        /// socket is closed by then, so the fault is dropped.</summary>
+        /// <summary>Closes the connection of an entry or a searcher. Mono's LDAP library sends an
+        /// unbind, on which the server closes the socket, and then aborts its reader thread, which
+        /// may be stopping by then: Mono ends the whole process when it aborts a stopping thread,
+        /// and the library now and then reads the stopped thread as null. So the connection's bind
+        /// is forgotten first: no unbind is sent and the reader is aborted while it waits. A
+        /// NullReferenceException is still dropped, as the socket is closed by then.</summary>
         internal static void Close(IDisposable objLdap)
         {
+            object objConnection = GetField(objLdap, "_conn");
+            if (objConnection != null && GetField(objConnection, "conn") != null)
+                SetField(GetField(objConnection, "conn"), "bindProperties", null);
             try
             {
                 objLdap.Dispose();
@@ -76,6 +82,16 @@ namespace System.DirectoryServices.AccountManagement
             catch (NullReferenceException)
             {
             }
+        }
+
+        private static object GetField(object obj, string sName)
+        {
+            return obj.GetType().GetField(sName, Reflection.BindingFlags.NonPublic | Reflection.BindingFlags.Instance).GetValue(obj);
+        }
+
+        private static void SetField(object obj, string sName, object objValue)
+        {
+            obj.GetType().GetField(sName, Reflection.BindingFlags.NonPublic | Reflection.BindingFlags.Instance).SetValue(obj, objValue);
         }
     }
 

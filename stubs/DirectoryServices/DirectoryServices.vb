@@ -97,10 +97,15 @@ Namespace System.DirectoryServices
             Return objConnection
         End Function
 
-        ''' <summary>Closes a connection. Novell.Directory.Ldap throws a NullReferenceException now and
-        ''' then when its reader thread stops while it closes; the socket is closed by then, so the
-        ''' fault is dropped.</summary>
+        ''' <summary>Closes a connection. Novell.Directory.Ldap sends an unbind, on which the server
+        ''' closes the socket, and then aborts its reader thread, which may be stopping by then: Mono
+        ''' ends the whole process when it aborts a stopping thread, and the library now and then
+        ''' reads the stopped thread as null. So the connection's bind is forgotten first: no unbind
+        ''' is sent and the reader is aborted while it waits. A NullReferenceException is still
+        ''' dropped, as the socket is closed by then.</summary>
         Friend Shared Sub Disconnect(ByVal objConnection As LdapConnection)
+            Dim objInner As Object = GetType(LdapConnection).GetField("conn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(objConnection)
+            objInner.GetType().GetField("bindProperties", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(objInner, Nothing)
             Try
                 objConnection.Disconnect()
             Catch ex As NullReferenceException
