@@ -73,8 +73,9 @@ namespace System.DirectoryServices.AccountManagement
         internal static void Close(IDisposable objLdap)
         {
             object objConnection = GetField(objLdap, "_conn");
-            if (objConnection != null && GetField(objConnection, "conn") != null)
-                SetField(GetField(objConnection, "conn"), "bindProperties", null);
+            object objInner = objConnection == null ? null : GetField(objConnection, "conn");
+            if (objInner != null)
+                objInner.GetType().GetField("bindProperties", Reflection.BindingFlags.NonPublic | Reflection.BindingFlags.Instance).SetValue(objInner, null);
             try
             {
                 objLdap.Dispose();
@@ -87,11 +88,6 @@ namespace System.DirectoryServices.AccountManagement
         private static object GetField(object obj, string sName)
         {
             return obj.GetType().GetField(sName, Reflection.BindingFlags.NonPublic | Reflection.BindingFlags.Instance).GetValue(obj);
-        }
-
-        private static void SetField(object obj, string sName, object objValue)
-        {
-            obj.GetType().GetField(sName, Reflection.BindingFlags.NonPublic | Reflection.BindingFlags.Instance).SetValue(obj, objValue);
         }
     }
 
