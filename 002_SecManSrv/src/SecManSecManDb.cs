@@ -317,6 +317,7 @@ namespace SecManSrv
         {
             int retVal = ErrCode_GeneralError;
             SecManDb objSlvSecManDb = null;
+            bool boolInTrans = false;
 
             try
             {
@@ -336,11 +337,17 @@ namespace SecManSrv
                             {
                                 Dictionary<long, User> dicChangedUsers = new Dictionary<long,User>();
                                 List<string> listChangeMsgs = new List<string>();
+                                // The property updates and the revision bump commit together or
+                                // roll back together.
+                                m_objMstSecManDb.BeginTrans();
+                                boolInTrans = true;
                                 // count changes
                                 if (ReconcileUserProperty(objSlvSecManDb, objSecurityItem, "Login attempts", dicChangedUsers, listChangeMsgs) +
                                     ReconcileUserProperty(objSlvSecManDb, objSecurityItem, "Password", dicChangedUsers, listChangeMsgs) > 0)
                                 {   // Increment configuration revision of the master SecManDb
                                     m_objMstSecManDb.IncrementSecManDbConfigurationRevision();
+                                    m_objMstSecManDb.CommitTrans();
+                                    boolInTrans = false;
                                     // Each change message goes both to the service log and to a
                                     // fresh audit-trail transaction, one transaction per message.
                                     foreach (string sMsg in listChangeMsgs)
@@ -349,6 +356,11 @@ namespace SecManSrv
                                         m_objAuditTrail.NewTransaction();
                                         m_objAuditTrail.LogMessage(sMsg);
                                     }
+                                }
+                                else
+                                {
+                                    m_objMstSecManDb.CommitTrans();
+                                    boolInTrans = false;
                                 }
                                 retVal = ErrCode_Success;
                             } // if (iRevisionDB>=0)
@@ -379,8 +391,12 @@ namespace SecManSrv
                     return CopyMstSecManDbToFolder(sSecManDbFolderPath);
                 }
             }
-            catch
+            catch (Exception e)
             {
+                // Master users changed before the exception are rolled back with the transaction.
+                if (boolInTrans)
+                    m_objMstSecManDb.RollbackTrans();
+                m_objLog.LogMsg("EXCEPTION SecManDb_Reconcile: " + e.Message);
                 if (objSlvSecManDb != null)
                     objSlvSecManDb.Close();
                 m_objMstSecManDb.ReleaseLock("Exclusive");
