@@ -6,6 +6,8 @@ using System.Linq;
 using System.Runtime.InteropServices;
 using System.Text;
 using System.Data;
+using System.Data.SqlClient;
+using System.DirectoryServices.AccountManagement;
 
 namespace SecManSrv
 {

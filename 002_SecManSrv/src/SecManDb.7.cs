@@ -1,8 +1,0 @@
-using System.DirectoryServices.AccountManagement;
-using System.Data.SqlClient;
-namespace SecManSrv
-{
-    partial class SecManDb
-    {
-    }
-}
