@@ -5,13 +5,13 @@ cd "$(dirname "$0")"
 export MONO_IOMAP=all
 bash stubs/native/build.sh || exit 1
 bash stubs/ldap/start-slapd.sh || exit 1
-for p in 002_SecManSrv/src 002_SecManSrv/tests 001_SecManActiveDirectoryControl/src 001_SecManActiveDirectoryControl/tests 001_SecManActiveDirectoryControl/example; do
+for p in SecManSrv/src SecManSrv/tests SecManActiveDirectoryControl/src SecManActiveDirectoryControl/tests SecManActiveDirectoryControl/example; do
   [ -d "$p" ] || continue
   dotnet build "$p" -nologo -v q || exit 1
 done
 runner=$(ls -d ~/.nuget/packages/nunit.consolerunner/3.22.0/tools)/nunit3-console.exe
 passed=0; failed=0
-for t in 002_SecManSrv/tests/bin/Debug/net48/SecManSrv.Tests.dll 001_SecManActiveDirectoryControl/tests/bin/Debug/net48/SecManActiveDirectoryControl.Tests.dll; do
+for t in SecManSrv/tests/bin/Debug/net48/SecManSrv.Tests.dll SecManActiveDirectoryControl/tests/bin/Debug/net48/SecManActiveDirectoryControl.Tests.dll; do
   out=$(cd "$(dirname "$t")" && xvfb-run -a mono "$runner" "$(basename "$t")" --inprocess --noresult 2>&1)
   echo "$out"
   line=$(echo "$out" | grep -m1 "Test Count:")
