@@ -44,7 +44,7 @@ namespace SecManSrv
                     if (m_sSecManDbFolderPath.Length == 0)
                         path = @".\History";    // If we don't know where SecManDb.ujx is, put History in current folder
                     else
-                        path = @m_sSecManDbFolderPath + @"\History";    // put History in same folder as SecManDb.ujx
+                        path = m_sSecManDbFolderPath + @"\History";    // put History in same folder as SecManDb.ujx
 
                     if (!System.IO.Directory.Exists(path))
                         Directory.CreateDirectory(path);

@@ -16,7 +16,7 @@ namespace SecManSrv
 		public delegate void		CallbackFuncAuditTrailLogMessage(System.IntPtr vMsg);
 		private CallbackFuncAuditTrailLogMessage m_cbAuditTrailMessage;
 		public delegate void		CallbackFuncAuditTrailNewTransaction();
-		private CallbackFuncAuditTrailNewTransaction m_cbAuditTrailNewMessage;
+		private CallbackFuncAuditTrailNewTransaction m_cbAuditTrailNewTransaction;
 
 		public delegate bool		CallbackFuncGetLock(System.IntPtr vLockName, int iTimeout);
 		private CallbackFuncGetLock m_cbGetLock;
@@ -46,7 +46,7 @@ namespace SecManSrv
 			// The delegates are held in fields because the native DLLs keep the function pointers
 			// after the load call. A delegate that is only referenced from unmanaged code can be
 			// collected by the garbage collector, and a later callback would then fail.
-			m_cbAuditTrailNewMessage = new CallbackFuncAuditTrailNewTransaction(m_objAuditTrail.NewTransaction);
+			m_cbAuditTrailNewTransaction = new CallbackFuncAuditTrailNewTransaction(m_objAuditTrail.NewTransaction);
 			m_cbAuditTrailMessage = new CallbackFuncAuditTrailLogMessage(AuditTrailLogMessage);
 
 			// The lock callbacks go straight to the master database, so every DLL uses the same
@@ -71,7 +71,7 @@ namespace SecManSrv
 		//---------------------------------------------------------------------------------------------------------
 		//SecManDb Wrappers
 		[DllImport("SecManT800.dll")]
-		static extern Int32 T800_LoadSecManDb(string sSecManDbPath, ADODB.Connection m_cnSecManDb, 
+		static extern Int32 T800_LoadSecManDb(string sSecManDbPath, ADODB.Connection cnSecManDb, 
 											  CallbackFuncAuditTrailNewTransaction AuditTrailNewTransactionFunc,
 											  CallbackFuncAuditTrailLogMessage AuditTrailLogMessageFunc,
 											  CallbackFuncGetLock GetLockFunc,
@@ -83,14 +83,14 @@ namespace SecManSrv
 											string sSignUserId, string sSignPassword,
 											string sAuthoriseUserId, string sAuthorisePassword);
 		[DllImport("SecManT800.dll")]
-		static extern Int32 T800_GetRevision(Int32 lSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
+		static extern Int32 T800_GetRevision(Int32 iSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
 		[DllImport("SecManT800.dll")]
 		static extern Int32 T800_Reconcile(Int32 iSecurityItemId);
 		[DllImport("SecManT800.dll")]
 		static extern Int32 T800_GetResultText(Int32 iErr, StringBuilder sBuf, Int32 iBufLen);
 		//---------------------------------------------------------------------------------------------------------
 		[DllImport("SecMan5000.dll")]
-		static extern Int32 s5000_LoadSecManDb(string sSecManDbPath, ADODB.Connection m_cnSecManDb, 
+		static extern Int32 s5000_LoadSecManDb(string sSecManDbPath, ADODB.Connection cnSecManDb, 
 											   CallbackFuncAuditTrailNewTransaction AuditTrailNewTransactionFunc,
 											   CallbackFuncAuditTrailLogMessage AuditTrailLogMessageFunc,
 											   CallbackFuncGetLock GetLockFunc,
@@ -102,14 +102,14 @@ namespace SecManSrv
 											string sSignUserId, string sSignPassword,
 											string sAuthoriseUserId, string sAuthorisePassword);
 		[DllImport("SecMan5000.dll")]
-		static extern Int32 s5000_GetRevision(Int32 lSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
+		static extern Int32 s5000_GetRevision(Int32 iSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
 		[DllImport("SecMan5000.dll")]
 		static extern Int32 s5000_Reconcile(Int32 iSecurityItemId);
 		[DllImport("SecMan5000.dll")]
 		static extern Int32 s5000_GetResultText(Int32 iErr, StringBuilder sBuf, Int32 iBufLen);
 		//---------------------------------------------------------------------------------------------------------
 		[DllImport("SecManVersadac.dll")]
-		static extern Int32 versadac_LoadSecManDb(string sSecManDbPath, ADODB.Connection m_cnSecManDb, 
+		static extern Int32 versadac_LoadSecManDb(string sSecManDbPath, ADODB.Connection cnSecManDb, 
 												  CallbackFuncAuditTrailNewTransaction AuditTrailNewTransactionFunc,
 												  CallbackFuncAuditTrailLogMessage AuditTrailLogMessageFunc,
 												  CallbackFuncGetLock GetLockFunc,
@@ -121,14 +121,14 @@ namespace SecManSrv
 											string sSignUserId, string sSignPassword,
 											string sAuthoriseUserId, string sAuthorisePassword);
 		[DllImport("SecManVersadac.dll")]
-		static extern Int32 versadac_GetRevision(Int32 lSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
+		static extern Int32 versadac_GetRevision(Int32 iSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
 		[DllImport("SecManVersadac.dll")]
 		static extern Int32 versadac_Reconcile(Int32 iSecurityItemId);
 		[DllImport("SecManVersadac.dll")]
 		static extern Int32 versadac_GetResultText(Int32 iErr, StringBuilder sBuf, Int32 iBufLen);
 		//---------------------------------------------------------------------------------------------------------
 		[DllImport("SecManWinDom.dll")]
-		static extern Int32 WinDom_LoadSecManDb(string sSecManDbPath, ADODB.Connection m_cnSecManDb, 
+		static extern Int32 WinDom_LoadSecManDb(string sSecManDbPath, ADODB.Connection cnSecManDb, 
 												CallbackFuncAuditTrailNewTransaction AuditTrailNewTransactionFunc,
 												CallbackFuncAuditTrailLogMessage AuditTrailLogMessageFunc,
 												CallbackFuncGetLock GetLockFunc,
@@ -140,7 +140,7 @@ namespace SecManSrv
 											string sSignUserId, string sSignPassword,
 											string sAuthoriseUserId, string sAuthorisePassword);
 		[DllImport("SecManWinDom.dll")]
-		static extern Int32 WinDom_GetRevision(Int32 lSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
+		static extern Int32 WinDom_GetRevision(Int32 iSecurityItemId, out Int32 iConfigurationRevision, out Int32 iOperationalRevision);
 		[DllImport("SecManWinDom.dll")]
 		static extern Int32 WinDom_Reconcile(Int32 iSecurityItemId);
 		[DllImport("SecManWinDom.dll")]
@@ -186,7 +186,7 @@ namespace SecManSrv
 		public Boolean Update()
 		{
 			Boolean RetVal = false;
-			String s = "";
+			String sMsg = "";
 			try
 			{
 			
@@ -227,7 +227,7 @@ namespace SecManSrv
 				if (objSecurityItems != null)
 				{
 				
-					int l = 0;
+					int iResult = 0;
 					for (Int32 iIndex = 0; iIndex < objSecurityItems.Count; iIndex++)
 					{
 						SecurityItem objSecurityItem = objSecurityItems.Get(iIndex);
@@ -237,8 +237,8 @@ namespace SecManSrv
 							// Resets the flag to true on every pass, so an item that failed last
 							// time is retried.
 							SetContinueDeployment(objSecurityItem.Type, objSecurityItem.Name, true);
-							s = "";
-							l = 0;
+							sMsg = "";
+							iResult = 0;
 							try
 							{
 								switch (objSecurityItem.Type)
@@ -258,22 +258,22 @@ namespace SecManSrv
 									case "T800 / Eycon":
 										if (boolT800Loaded == false)
 										{
-											l = T800_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
+											iResult = T800_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
 																			m_objMstSecManDb.Connection,
-																			m_cbAuditTrailNewMessage,
+																			m_cbAuditTrailNewTransaction,
 																			m_cbAuditTrailMessage,
 																			m_cbGetLock,
 																			m_cbReleaseLock);
 											// A negative return means failure. The loaded flag
 											// stays false, so the load is tried again on the next
 											// item of this type and on the next pass.
-											if(l >= 0)
+											if(iResult >= 0)
 											{
 												boolT800Loaded = true;
 											}
 											else
 											{
-												s = "Failed to load SecManT800.DLL for security item " + objSecurityItem.Name + ": " + GetT800ResultText(l);
+												sMsg = "Failed to load SecManT800.DLL for security item " + objSecurityItem.Name + ": " + GetT800ResultText(iResult);
 											}
 										}
 										break;
@@ -281,83 +281,83 @@ namespace SecManSrv
 									case "6000 Series Instrument":
 										if (bool5000Loaded == false)
 										{
-											l = s5000_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
+											iResult = s5000_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
 																	m_objMstSecManDb.Connection,
-																	m_cbAuditTrailNewMessage,
+																	m_cbAuditTrailNewTransaction,
 																	m_cbAuditTrailMessage,
 																	m_cbGetLock,
 																	m_cbReleaseLock);
-											if(l >= 0)
+											if(iResult >= 0)
 											{
 												bool5000Loaded = true;
 											}
 											else
 											{
-												s = "Failed to load SecMan5000.DLL for security item " + objSecurityItem.Name + ": " + Get5000ResultText(l);
+												sMsg = "Failed to load SecMan5000.DLL for security item " + objSecurityItem.Name + ": " + Get5000ResultText(iResult);
 											}
 										}
 										break;
 									case "versadac":
 										if (boolVersadacLoaded == false)
 										{
-											l = versadac_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
+											iResult = versadac_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
 																	m_objMstSecManDb.Connection,
-																	m_cbAuditTrailNewMessage,
+																	m_cbAuditTrailNewTransaction,
 																	m_cbAuditTrailMessage,
 																	m_cbGetLock,
 																	m_cbReleaseLock);
-											if(l >= 0)
+											if(iResult >= 0)
 											{
 												boolVersadacLoaded = true;
 											}
 											else
 											{
-												s = "Failed to load SecManVersadac.DLL for security item " + objSecurityItem.Name + ": " + GetVersadacResultText(l);
+												sMsg = "Failed to load SecManVersadac.DLL for security item " + objSecurityItem.Name + ": " + GetVersadacResultText(iResult);
 											}
 										}
 										break;
 									case "Windows Domain":
 										if (boolWinDomLoaded == false)
 										{
-											l = WinDom_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
+											iResult = WinDom_LoadSecManDb(m_objMstSecManDb.SecManDbUjxPath, 
 																	m_objMstSecManDb.Connection,
-																	m_cbAuditTrailNewMessage,
+																	m_cbAuditTrailNewTransaction,
 																	m_cbAuditTrailMessage,
 																	m_cbGetLock,
 																	m_cbReleaseLock);
-											if(l >= 0)
+											if(iResult >= 0)
 											{
 												boolWinDomLoaded = true;
 											}
 											else
 											{
-												s = "Failed to load SecManWinDom.DLL for security item " + objSecurityItem.Name + ": " + GetWinDomResultText(l);
+												sMsg = "Failed to load SecManWinDom.DLL for security item " + objSecurityItem.Name + ": " + GetWinDomResultText(iResult);
 											}
 										}
 										break;
 									// An unknown type produces a message but no negative code, so
 									// its continue flag is not cleared here.
 									default:
-										s = objSecurityItem.Type + " is not a valid security item type";
+										sMsg = objSecurityItem.Type + " is not a valid security item type";
 										break;
 								}
 							}
 							catch (Exception ex)
 							{
-								s = "Failed to load DLL for security item " + objSecurityItem.Name + ": " + ex.Message;
+								sMsg = "Failed to load DLL for security item " + objSecurityItem.Name + ": " + ex.Message;
 							}
 							// A negative code stops the revision, reconcile and download phases
 							// for this item during this pass.
-							if (l < 0)
+							if (iResult < 0)
 							{
 								SetContinueDeployment(objSecurityItem.Type, objSecurityItem.Name, false);
 							}
 							// The audit trail gets an entry only when LogNewMsg reports true for
 							// this item's message.
-							if (LogNewMsg(objSecurityItem.Id, s) == true)
+							if (LogNewMsg(objSecurityItem.Id, sMsg) == true)
 							{
 								m_objAuditTrail.NewTransaction();
-								m_objAuditTrail.LogMessage(s);
+								m_objAuditTrail.LogMessage(sMsg);
 							}
 						}
 					}
@@ -365,8 +365,8 @@ namespace SecManSrv
 					
 					//Download changes from the master security item
 						
-					l = 0;
-					s = "";
+					iResult = 0;
+					sMsg = "";
 					for (Int32 iIndex = 0; iIndex < objSecurityItems.Count; iIndex++)
 					{
 						SecurityItem objSecurityItem = objSecurityItems.Get(iIndex);
@@ -377,8 +377,8 @@ namespace SecManSrv
 							objSecurityItem.IsMaster == false &&
 							ContinueDeployment(objSecurityItem.Type, objSecurityItem.Name) == true)
 						{
-							s = "";
-							l = 0;
+							sMsg = "";
+							iResult = 0;
 							try
 							{
 								switch (objSecurityItem.Type)
@@ -392,8 +392,8 @@ namespace SecManSrv
 											Int32 iConfigurationRevision = -1;
 											Int32 iOperationalRevision = -1;
 											bool boolMaster = false;
-											l = m_objSecManSecManDb.SecManDb_GetRevision(objSecurityItem, out iConfigurationRevision, out iOperationalRevision, out boolMaster);
-											if (l >= 0)
+											iResult = m_objSecManSecManDb.SecManDb_GetRevision(objSecurityItem, out iConfigurationRevision, out iOperationalRevision, out boolMaster);
+											if (iResult >= 0)
 											{
 												// This call can also report the item as master.
 												// Items that report this are skipped by the
@@ -401,11 +401,11 @@ namespace SecManSrv
 												objSecurityItem.IsMaster = boolMaster;
 												objSecurityItem.ConfigurationRevision = iConfigurationRevision;
 												objSecurityItem.OperationalRevision = iOperationalRevision;
-												s = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
+												sMsg = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
 											}
 											else
 											{
-												s = "Failed to communicate to security item " + objSecurityItem.Name + ": " + m_objSecManSecManDb.GetSecManDBResultText(l);
+												sMsg = "Failed to communicate to security item " + objSecurityItem.Name + ": " + m_objSecManSecManDb.GetSecManDBResultText(iResult);
 											}
 										}
 										break;
@@ -415,17 +415,17 @@ namespace SecManSrv
 											//Get the revision number from the security item
 											Int32 iConfigurationRevision = -1;
 											Int32 iOperationalRevision = -1;
-											l = T800_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
-											if (l >= 0)
+											iResult = T800_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
+											if (iResult >= 0)
 											{
 												objSecurityItem.ConfigurationRevision = iConfigurationRevision;
 												objSecurityItem.OperationalRevision = iOperationalRevision;
 
-												s = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
+												sMsg = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
 											}
 											else
 											{
-												s = "Failed to communicate to security item " + objSecurityItem.Name + ": " + GetT800ResultText(l);
+												sMsg = "Failed to communicate to security item " + objSecurityItem.Name + ": " + GetT800ResultText(iResult);
 											}
 										}
 										break;
@@ -436,16 +436,16 @@ namespace SecManSrv
 											//Get the revision number from the security item
 											Int32 iConfigurationRevision = -1;
 											Int32 iOperationalRevision = -1;
-											l = s5000_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
-											if (l >= 0)
+											iResult = s5000_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
+											if (iResult >= 0)
 											{
 												objSecurityItem.ConfigurationRevision = iConfigurationRevision;
 												objSecurityItem.OperationalRevision = iOperationalRevision;
-												s = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
+												sMsg = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
 											}
 											else
 											{
-												s = "Failed to communicate to security item " + objSecurityItem.Name + ": " + Get5000ResultText(l);
+												sMsg = "Failed to communicate to security item " + objSecurityItem.Name + ": " + Get5000ResultText(iResult);
 											}
 										}
 										break;
@@ -455,16 +455,16 @@ namespace SecManSrv
 											//Get the revision number from the security item
 											Int32 iConfigurationRevision = -1;
 											Int32 iOperationalRevision = -1;
-											l = versadac_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
-											if (l >= 0)
+											iResult = versadac_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
+											if (iResult >= 0)
 											{
 												objSecurityItem.ConfigurationRevision = iConfigurationRevision;
 												objSecurityItem.OperationalRevision = iOperationalRevision;
-												s = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
+												sMsg = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
 											}
 											else
 											{
-												s = "Failed to communicate to security item " + objSecurityItem.Name + ": " + GetVersadacResultText(l);
+												sMsg = "Failed to communicate to security item " + objSecurityItem.Name + ": " + GetVersadacResultText(iResult);
 											}
 										}
 										break;
@@ -474,43 +474,43 @@ namespace SecManSrv
 											//Get the revision number from the security item
 											Int32 iConfigurationRevision = -1;
 											Int32 iOperationalRevision = -1;
-											l = WinDom_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
-											if (l >= 0)
+											iResult = WinDom_GetRevision(objSecurityItem.Id, out iConfigurationRevision, out iOperationalRevision);
+											if (iResult >= 0)
 											{
 												objSecurityItem.ConfigurationRevision = iConfigurationRevision;
 												objSecurityItem.OperationalRevision = iOperationalRevision;
-												s = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
+												sMsg = "Communicated to security item " + objSecurityItem.Name + " (Configuration Rev: " + iConfigurationRevision.ToString() + ", Operational Rev: " + iOperationalRevision.ToString() + ")"; 
 											}
 											else
 											{
-												s = "Failed to communicate to security item " + objSecurityItem.Name + ": " + GetWinDomResultText(l);
+												sMsg = "Failed to communicate to security item " + objSecurityItem.Name + ": " + GetWinDomResultText(iResult);
 											}
 										}
 										break;
 									default:
-										s = objSecurityItem.Type + " is not a valid security item type";
+										sMsg = objSecurityItem.Type + " is not a valid security item type";
 										break;
 
 								}
 							}
 							catch (Exception ex)
 							{
-								s = "Failed to communicate to security item " + objSecurityItem.Name + ": " + ex.Message;
-								l = -1;
+								sMsg = "Failed to communicate to security item " + objSecurityItem.Name + ": " + ex.Message;
+								iResult = -1;
 							}
-							if (l < 0)
+							if (iResult < 0)
 							{
 								SetContinueDeployment(objSecurityItem.Type, objSecurityItem.Name, false);
 							}
-							if (LogNewMsg(objSecurityItem.Id, s) == true)
+							if (LogNewMsg(objSecurityItem.Id, sMsg) == true)
 							{
 								m_objAuditTrail.NewTransaction();
-								m_objAuditTrail.LogMessage(s);
+								m_objAuditTrail.LogMessage(sMsg);
 							}
 						}
 					}
 
-					l = 0;
+					iResult = 0;
 					for (Int32 iIndex = 0; iIndex < objSecurityItems.Count; iIndex++)
 					{
 						SecurityItem objSecurityItem = objSecurityItems.Get(iIndex);
@@ -522,8 +522,8 @@ namespace SecManSrv
 							ContinueDeployment(objSecurityItem.Type, objSecurityItem.Name) == true &&
 							objSecurityItem.OperationalRevision != 0)
 						{
-							s = "";
-							l = 0;
+							sMsg = "";
+							iResult = 0;
 							try
 							{
 								switch (objSecurityItem.Type)
@@ -534,12 +534,12 @@ namespace SecManSrv
 										if (m_objSecManSecManDb != null)
 										{
 											//Reconcile operational data changes
-											l = m_objSecManSecManDb.SecManDb_Reconcile(objSecurityItem);
+											iResult = m_objSecManSecManDb.SecManDb_Reconcile(objSecurityItem);
 											// On success the message stays empty; only failures
 											// produce text.
-											if (l < 0)
+											if (iResult < 0)
 											{
-												s = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + m_objSecManSecManDb.GetSecManDBResultText(l);
+												sMsg = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + m_objSecManSecManDb.GetSecManDBResultText(iResult);
 											}
 										}
 										break;
@@ -547,10 +547,10 @@ namespace SecManSrv
 										if (boolT800Loaded)
 										{
 											//Reconcile operational data changes
-											l = T800_Reconcile(objSecurityItem.Id);
-											if (l < 0)
+											iResult = T800_Reconcile(objSecurityItem.Id);
+											if (iResult < 0)
 											{
-												s = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + GetT800ResultText(l);
+												sMsg = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + GetT800ResultText(iResult);
 											}
 										}
 										break;
@@ -559,10 +559,10 @@ namespace SecManSrv
 										if (bool5000Loaded)
 										{
 											//Reconcile operational data changes
-											l = s5000_Reconcile(objSecurityItem.Id);
-											if (l < 0)
+											iResult = s5000_Reconcile(objSecurityItem.Id);
+											if (iResult < 0)
 											{
-												s = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + Get5000ResultText(l);
+												sMsg = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + Get5000ResultText(iResult);
 											}
 										}
 										break;
@@ -570,10 +570,10 @@ namespace SecManSrv
 										if (boolVersadacLoaded)
 										{
 											//Reconcile operational data changes
-											l = versadac_Reconcile(objSecurityItem.Id);
-											if (l < 0)
+											iResult = versadac_Reconcile(objSecurityItem.Id);
+											if (iResult < 0)
 											{
-												s = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + GetVersadacResultText(l);
+												sMsg = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + GetVersadacResultText(iResult);
 											}
 										}
 										break;
@@ -581,32 +581,32 @@ namespace SecManSrv
 										if (boolWinDomLoaded)
 										{
 											//Reconcile operational data changes
-											l = WinDom_Reconcile(objSecurityItem.Id);
-											if (l < 0)
+											iResult = WinDom_Reconcile(objSecurityItem.Id);
+											if (iResult < 0)
 											{
-												s = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + GetWinDomResultText(l);
+												sMsg = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + GetWinDomResultText(iResult);
 											}
 										}
 										break;
 									default:
-										s = objSecurityItem.Type + " is not a valid security item type";
+										sMsg = objSecurityItem.Type + " is not a valid security item type";
 										break;
 
 								}
 							}
 							catch (Exception ex)
 							{
-								s = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + ex.Message;
-								l = -1;
+								sMsg = "Failed to reconcile changes from security item " + objSecurityItem.Name + ": " + ex.Message;
+								iResult = -1;
 							}
-							if (l < 0)
+							if (iResult < 0)
 							{
 								SetContinueDeployment(objSecurityItem.Type, objSecurityItem.Name, false);
 							}
-							if (LogNewMsg(objSecurityItem.Id, s) == true)
+							if (LogNewMsg(objSecurityItem.Id, sMsg) == true)
 							{
 								m_objAuditTrail.NewTransaction();
-								m_objAuditTrail.LogMessage(s);
+								m_objAuditTrail.LogMessage(sMsg);
 							}
 						}
 					}
@@ -627,12 +627,12 @@ namespace SecManSrv
 						string sCommand = "UPDATE Configuration SET Configuration.DeployedRevision = [DeployedRevisionParam];";
 						objCommand.CommandText = sCommand;
 						// Receives the affected record count from Execute; the value is not used.
-						Object o = new Int32();
-						objCommand.Execute(out o, System.Type.Missing, -1);
+						object recordsAffected = 0;
+						objCommand.Execute(out recordsAffected, System.Type.Missing, -1);
 					}
 					
 					//Download the configuration of the master security item to all slaves
-					l = 0;
+					iResult = 0;
 					for (Int32 iIndex = 0; iIndex < objSecurityItems.Count; iIndex++)
 					{
 						SecurityItem objSecurityItem = objSecurityItems.Get(iIndex);
@@ -652,7 +652,7 @@ namespace SecManSrv
 								// Set before the call, so a download that fails still makes Update
 								// return true.
 								RetVal = true;
-								s = "";
+								sMsg = "";
 								try
 								{
 									switch (objSecurityItem.Type)
@@ -663,14 +663,14 @@ namespace SecManSrv
 											if (m_objSecManSecManDb != null)
 											{
 												//Download the changes
-												l = m_objSecManSecManDb.SecManDb_Download(objSecurityItem.Id, "", "", "", "");
-												if (l >= 0)
+												iResult = m_objSecManSecManDb.SecManDb_Download(objSecurityItem.Id, "", "", "", "");
+												if (iResult >= 0)
 												{
-													s = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
+													sMsg = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
 												}
 												else
 												{
-													s = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + m_objSecManSecManDb.GetSecManDBResultText(l);
+													sMsg = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + m_objSecManSecManDb.GetSecManDBResultText(iResult);
 												}
 											}
 											break;
@@ -678,14 +678,14 @@ namespace SecManSrv
 											if (boolT800Loaded)
 											{
 												//Download the changes
-												l = T800_Download(objSecurityItem.Id, "", "", "", "");
-												if (l >= 0)
+												iResult = T800_Download(objSecurityItem.Id, "", "", "", "");
+												if (iResult >= 0)
 												{
-													s = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
+													sMsg = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
 												}
 												else
 												{
-													s = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + GetT800ResultText(l);
+													sMsg = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + GetT800ResultText(iResult);
 												}
 											}
 											break;
@@ -694,14 +694,14 @@ namespace SecManSrv
 											if (bool5000Loaded)
 											{
 												//Download the changes
-												l = s5000_Download(objSecurityItem.Id, "", "", "", "");
-												if (l >= 0)
+												iResult = s5000_Download(objSecurityItem.Id, "", "", "", "");
+												if (iResult >= 0)
 												{
-													s = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
+													sMsg = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
 												}
 												else
 												{
-													s = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + Get5000ResultText(l);
+													sMsg = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + Get5000ResultText(iResult);
 												}
 											}
 											break;
@@ -709,14 +709,14 @@ namespace SecManSrv
 											if (boolVersadacLoaded)
 											{
 												//Download the changes
-												l = versadac_Download(objSecurityItem.Id, "", "", "", "");
-												if (l >= 0)
+												iResult = versadac_Download(objSecurityItem.Id, "", "", "", "");
+												if (iResult >= 0)
 												{
-													s = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
+													sMsg = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
 												}
 												else
 												{
-													s = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + GetVersadacResultText(l);
+													sMsg = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + GetVersadacResultText(iResult);
 												}
 											}
 											break;
@@ -724,34 +724,34 @@ namespace SecManSrv
 											if (boolWinDomLoaded)
 											{
 												//Download the changes
-												l = WinDom_Download(objSecurityItem.Id, "", "", "", "");
-												if (l >= 0)
+												iResult = WinDom_Download(objSecurityItem.Id, "", "", "", "");
+												if (iResult >= 0)
 												{
-													s = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
+													sMsg = "Downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name;
 												}
 												else
 												{
-													s = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + GetWinDomResultText(l);
+													sMsg = "Failed to downloaded revision " + iMasterConfigurationRevision.ToString() + " to " + objSecurityItem.Name + ": " + GetWinDomResultText(iResult);
 												}
 											}
 											break;
 										default:
-											s = objSecurityItem.Type + " is not a valid security item type";
+											sMsg = objSecurityItem.Type + " is not a valid security item type";
 											break;
 
 									}
 								}
 								catch (Exception ex)
 								{
-									s = "Failed to download revision " + iMasterConfigurationRevision.ToString() + " to security item " + objSecurityItem.Name + ": " + ex.Message;
+									sMsg = "Failed to download revision " + iMasterConfigurationRevision.ToString() + " to security item " + objSecurityItem.Name + ": " + ex.Message;
 								}
 							
 								// No continue flag is changed in this phase; only the message is
 								// logged.
-								if (LogNewMsg(objSecurityItem.Id, s) == true)
+								if (LogNewMsg(objSecurityItem.Id, sMsg) == true)
 								{
 									m_objAuditTrail.NewTransaction();
-									m_objAuditTrail.LogMessage(s);
+									m_objAuditTrail.LogMessage(sMsg);
 								}
 							}
 						}
@@ -760,8 +760,8 @@ namespace SecManSrv
 			}
 			catch (Exception ex)
 			{
-				s = "AutoDeploy update exception: " + ex.Message;
-				m_objLog.LogMsg(s);
+				sMsg = "AutoDeploy update exception: " + ex.Message;
+				m_objLog.LogMsg(sMsg);
 			}	
 
 			return RetVal;

@@ -15,7 +15,7 @@ namespace SecManSrv
         #region Variables
 
             private Log m_objLog;
-            private string m_sConfigXmllFilePath;
+            private string m_sConfigXmlFilePath;
             private DateTime m_dtConfigXmlLastWriteTimeUtc;
             private string m_sUjxPath;
             private bool m_boolAutoDeployEnabled;
@@ -95,10 +95,10 @@ namespace SecManSrv
                 // that way when the file is created or the element is missing.
                 m_boolActiveDirectoryPreWindows2000 = true;
 
-                m_sConfigXmllFilePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Evritor\\PAC\\Config.xml");
+                m_sConfigXmlFilePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Evritor\\PAC\\Config.xml");
                 // Creates the folder up front so a later CreateConfigXml or Save does not fail on
                 // a missing directory; it does nothing if the folder already exists.
-                Directory.CreateDirectory(Path.GetDirectoryName(m_sConfigXmllFilePath));
+                Directory.CreateDirectory(Path.GetDirectoryName(m_sConfigXmlFilePath));
 
             }
 
@@ -110,22 +110,22 @@ namespace SecManSrv
                 bool boolReturn = boolCurrOk;
 
 
-                if (!File.Exists(m_sConfigXmllFilePath))
+                if (!File.Exists(m_sConfigXmlFilePath))
                 {
                     // Create default Config file
-                    m_objLog.LogMsg("Creating \"" + m_sConfigXmllFilePath + "\"");
+                    m_objLog.LogMsg("Creating \"" + m_sConfigXmlFilePath + "\"");
                     // The assignment is intended: the result of the create becomes the return
                     // value.
                     if (boolReturn = CreateConfigXml())
                     {
                         // Records the write time of the file just created, so the next Refresh
                         // does not parse it again.
-                        m_dtConfigXmlLastWriteTimeUtc = File.GetLastWriteTimeUtc(m_sConfigXmllFilePath);
+                        m_dtConfigXmlLastWriteTimeUtc = File.GetLastWriteTimeUtc(m_sConfigXmlFilePath);
                     }
                 }
                 else
                 {
-                    DateTime dtLastWriteTimeUtc = File.GetLastWriteTimeUtc(m_sConfigXmllFilePath);
+                    DateTime dtLastWriteTimeUtc = File.GetLastWriteTimeUtc(m_sConfigXmlFilePath);
                     // The file is parsed only when its write time differs from the last one seen;
                     // an unchanged file leaves every setting as it is.
                     if (m_dtConfigXmlLastWriteTimeUtc != dtLastWriteTimeUtc)
@@ -153,7 +153,7 @@ namespace SecManSrv
                         {
                             // Load throws on malformed XML; the outer catch then reports failure
                             // and the values parsed earlier stay as they were.
-                            objDoc.Load(m_sConfigXmllFilePath);
+                            objDoc.Load(m_sConfigXmlFilePath);
 
                             XmlNode objSMnode = objDoc.SelectSingleNode("/Config/SecManSrv/UjxPath");
                             if (objSMnode != null)
@@ -257,24 +257,24 @@ namespace SecManSrv
                                     if (objConfigNode != null)
                                     {
                                         // /Config/SecManSrv subtree
-                                        XmlNode objSMnodeSecManSvr = objDoc.SelectSingleNode("/Config/SecManSrv");
-                                        if (objSMnodeSecManSvr == null)
+                                        XmlNode objSMnodeSecManSrv = objDoc.SelectSingleNode("/Config/SecManSrv");
+                                        if (objSMnodeSecManSrv == null)
                                         {
-                                            objSMnodeSecManSvr = objDoc.CreateNode(XmlNodeType.Element, "SecManSrv", null);
+                                            objSMnodeSecManSrv = objDoc.CreateNode(XmlNodeType.Element, "SecManSrv", null);
                                             // The new SecManSrv node must be attached before the
                                             // children below are created under it.
-                                            objConfigNode.AppendChild(objSMnodeSecManSvr);
+                                            objConfigNode.AppendChild(objSMnodeSecManSrv);
                                         }
                                         if (objSMnode == null)
                                         {
-                                            CreateUjxPath(objDoc, objSMnodeSecManSvr);
+                                            CreateUjxPath(objDoc, objSMnodeSecManSrv);
                                         }
 
                                         // /Config/SecManSrv/AutoDeploy subtree
                                         XmlNode objSMnodeSMAutoDep = objDoc.SelectSingleNode("/Config/SecManSrv/AutoDeploy");
                                         if (objSMnodeSMAutoDep == null)
                                         {
-                                            objSMnodeSMAutoDep = CreateAutoDeploy(objDoc, objSMnodeSecManSvr);
+                                            objSMnodeSMAutoDep = CreateAutoDeploy(objDoc, objSMnodeSecManSrv);
                                         }
                                         if (objSMnodeAD == null)
                                         {
@@ -293,7 +293,7 @@ namespace SecManSrv
                                         XmlNode objSMnodeSMActDir = objDoc.SelectSingleNode("/Config/SecManSrv/ActiveDirectory");
                                         if (objSMnodeSMActDir == null)
                                         {
-                                            objSMnodeSMActDir = CreateActiveDirectory(objDoc, objSMnodeSecManSvr);
+                                            objSMnodeSMActDir = CreateActiveDirectory(objDoc, objSMnodeSecManSrv);
                                         }
                                         if (objSMnodeADE == null)
                                         {
@@ -309,8 +309,8 @@ namespace SecManSrv
                                         }
 
                                         // Save file with new nodes
-                                        objDoc.Save(m_sConfigXmllFilePath);
-                                        m_dtConfigXmlLastWriteTimeUtc = File.GetLastWriteTimeUtc(m_sConfigXmllFilePath);
+                                        objDoc.Save(m_sConfigXmlFilePath);
+                                        m_dtConfigXmlLastWriteTimeUtc = File.GetLastWriteTimeUtc(m_sConfigXmlFilePath);
 
 
                                     }
@@ -394,9 +394,9 @@ namespace SecManSrv
             // Creates default <PreWindows2000> element in /Config/SecManSrv/ActiveDirectory
             private void CreatePreWindows2000(XmlDocument objDoc, XmlNode xnParent, bool boolVal)
             {
-                XmlElement xeEnabled = objDoc.CreateElement("PreWindows2000");
-                xeEnabled.InnerText = boolVal ? "1" : "0";
-                xnParent.AppendChild(xeEnabled);
+                XmlElement xePreWindows2000 = objDoc.CreateElement("PreWindows2000");
+                xePreWindows2000.InnerText = boolVal ? "1" : "0";
+                xnParent.AppendChild(xePreWindows2000);
             }
 
             // Create empty Config.xml
@@ -436,7 +436,7 @@ namespace SecManSrv
                     CreatePreWindows2000(objDoc, xeActiveDirectory, m_boolActiveDirectoryPreWindows2000);
 
                     // Save file
-                    objDoc.Save(m_sConfigXmllFilePath);
+                    objDoc.Save(m_sConfigXmlFilePath);
 
                     boolReturn = true;
                 }

@@ -35,8 +35,6 @@ namespace SecManSrv
         {
             bool isNew = false;
 
-            string CurrentUser = Environment.UserDomainName + "\\" + Environment.UserName;
-
             System.Security.AccessControl.MutexSecurity objMxSecurity = new System.Security.AccessControl.MutexSecurity();
             // Gives everyone full control of the mutex so processes running under different
             // accounts can all open the same named mutex.

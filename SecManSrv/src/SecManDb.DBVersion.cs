@@ -22,8 +22,8 @@ namespace SecManSrv
             String cmdStr = "SELECT DBConfig.* FROM DBConfig WHERE DBConfig.ConfigItemName = \"DBVersion\";";
             Cmd.CommandText = cmdStr;
 
-            Object tmp = 0;
-            ADODB.Recordset Definitions = Cmd.Execute(out tmp, Type.Missing, -1);
+            Object recordsAffected = 0;
+            ADODB.Recordset Definitions = Cmd.Execute(out recordsAffected, Type.Missing, -1);
 
             if (!Definitions.BOF && !Definitions.EOF)
                 Definitions.MoveFirst();
@@ -59,8 +59,8 @@ namespace SecManSrv
         }
         public long ParseDBVersion(String sDBVersion)
         {
-            Int64 iNewVer = 0;
-            Int64 iVer = 0;
+            Int64 iMajorVer = 0;
+            Int64 iMinorVer = 0;
             Int64 iSubVer = 0;
 
 
@@ -69,17 +69,17 @@ namespace SecManSrv
             String[] ver = sDBVersion.Split('.');
 
             if (ver.Length > 0)
-                iNewVer = Convert.ToInt64(ver[0]);
+                iMajorVer = Convert.ToInt64(ver[0]);
 
             if (ver.Length > 1)
-                iVer = Convert.ToInt64(ver[1]);
+                iMinorVer = Convert.ToInt64(ver[1]);
 
             if (ver.Length > 2)
                 iSubVer = Convert.ToInt64(ver[2]);
 
             // A minor or sub part of 100 or more spills into the next digit group, so versions
             // compare correctly only while each stays in range.
-            return (iNewVer * 1000000) + (iVer * 10000) + iSubVer;
+            return (iMajorVer * 1000000) + (iMinorVer * 10000) + iSubVer;
         }
 
 
@@ -123,8 +123,8 @@ namespace SecManSrv
 
                 cmd.CommandText = cmdStr;
 
-                object tmp2 = 0;
-                ADODB.Recordset rs = cmd.Execute(out tmp2, Type.Missing, -1);
+                object recordsAffected = 0;
+                ADODB.Recordset rs = cmd.Execute(out recordsAffected, Type.Missing, -1);
 
                 if (!rs.BOF && !rs.EOF)
                     rs.MoveFirst();

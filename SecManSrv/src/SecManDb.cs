@@ -157,7 +157,7 @@ namespace SecManSrv
             m_colLocks.Add(sLockName, objLock);
         }
 
-        Int64 GetLcksCnt()
+        Int64 GetLocksCount()
         {
             try
             {

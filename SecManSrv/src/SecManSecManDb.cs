@@ -67,7 +67,7 @@ namespace SecManSrv
         private string[] TableNames = new string[MAX_TABLES];
 
         /// <summary>
-        /// Constructor for the SecManMstDb.
+        /// Constructor for the SecManSecManDb.
         /// </summary>
         /// <param name="objLog">Client application Log object.</param>
         /// <param name="objMstSecManDb">The encapsulating master security database.</param>
@@ -217,8 +217,8 @@ namespace SecManSrv
                         cmd.CommandType = CommandTypeEnum.adCmdText;
                         sSQL = "UPDATE Configuration SET Configuration.LastTimeAccessed = \"" + sLastTimeAccessed2 + "\";";
                         cmd.CommandText = sSQL;
-                        object nRcds2 = 0;
-                        cmd.Execute(out nRcds2, System.Type.Missing, (int)CommandTypeEnum.adCmdUnspecified);
+                        nRcds = 0;
+                        cmd.Execute(out nRcds, System.Type.Missing, (int)CommandTypeEnum.adCmdUnspecified);
 
                         m_objMstSecManDb.CommitTrans();
                         boolInTrans = false;
@@ -332,8 +332,8 @@ namespace SecManSrv
                         objSlvSecManDb = new SecManDb(m_objLog);
                         if (objSlvSecManDb.Open(sSecManDbPath) == true)
                         {
-                            int iRevisionDB = objSlvSecManDb.CheckDBVersionOK();
-                            if (iRevisionDB >= 0)
+                            int iRetVal = objSlvSecManDb.CheckDBVersionOK();
+                            if (iRetVal >= 0)
                             {
                                 Dictionary<long, User> dicChangedUsers = new Dictionary<long,User>();
                                 List<string> listChangeMsgs = new List<string>();
@@ -363,8 +363,8 @@ namespace SecManSrv
                                     boolInTrans = false;
                                 }
                                 retVal = ErrCode_Success;
-                            } // if (iRevisionDB>=0)
-                            else if (iRevisionDB == -1)
+                            } // if (iRetVal>=0)
+                            else if (iRetVal == -1)
                             {
                                 retVal = ErrCode_SecManDBTooNew;
                             }
@@ -423,7 +423,7 @@ namespace SecManSrv
                         cmd.CommandType = CommandTypeEnum.adCmdText;
                         // The id is bound as a string parameter of up to 255 characters, and every
                         // later query on this command reuses it through [SecurityItemIdParam].
-                        cmd.Parameters.Append(cmd.CreateParameter("SecurityItemIdParam", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 255, (object)lSecurityItemId));
+                        cmd.Parameters.Append(cmd.CreateParameter("SecurityItemIdParam", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 255, lSecurityItemId));
                         // All deployed values for this item are first set to null. Rows that get
                         // no fresh value from the master stay null and are removed by the delete
                         // further down, which prunes users no longer mapped to the item.
@@ -654,7 +654,7 @@ namespace SecManSrv
 
             for (int ii = 0; ii < RsNew.RecordCount; ii++)
             {
-                bool bBreak = false;
+                bool bUpdate = false;
                 // The master recordset is rescanned from the start for every user in the copy, so
                 // the cost is the product of the two row counts.
                 RsOld.MoveFirst();
@@ -685,7 +685,7 @@ namespace SecManSrv
                                             cmd = new Command();
                                             cmd.ActiveConnection = m_objMstSecManDb.Connection;
                                             cmd.CommandType = CommandTypeEnum.adCmdText;
-                                            cmd.Parameters.Append(cmd.CreateParameter("SecurityItemIdParam", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 255, (object)objSecurityItem.Id));
+                                            cmd.Parameters.Append(cmd.CreateParameter("SecurityItemIdParam", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 255, objSecurityItem.Id));
                                             cmd.Parameters.Append(cmd.CreateParameter("UserIdParam", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 255, sUserId));
                                             cmd.Parameters.Append(cmd.CreateParameter("PropertyNameParam", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, 255, sProperty));
 
@@ -705,7 +705,7 @@ namespace SecManSrv
                                                 if (RsErrCount.EOF == false)
                                                 {   // Record retrieved
                                                     if (Convert.ToInt64(RsErrCount.Fields[0].Value) != Convert.ToInt64(sNewValue))
-                                                        bBreak = true;
+                                                        bUpdate = true;
                                                 }
                                             }
                                             else
@@ -713,7 +713,7 @@ namespace SecManSrv
                                                 // A user with no deployed baseline counts as
                                                 // changed, so the higher count from the copy is
                                                 // taken.
-                                                bBreak = true;
+                                                bUpdate = true;
                                             }
                                             RsErrCount.Close();
                                         }
@@ -728,14 +728,14 @@ namespace SecManSrv
                                     if (!System.DBNull.Value.Equals(RsOld.Fields[3].Value) && !System.DBNull.Value.Equals(RsNew.Fields[3].Value))
                                     {
                                         if (Convert.ToInt64(RsOld.Fields[3].Value) < Convert.ToInt64(RsNew.Fields[3].Value))
-                                            bBreak = true;
+                                            bUpdate = true;
                                     }
                                     else if (System.DBNull.Value.Equals(RsOld.Fields[3].Value) && !System.DBNull.Value.Equals(RsNew.Fields[3].Value))
                                     {
-                                        bBreak = true;
+                                        bUpdate = true;
                                     }
                                 }
-                                if (bBreak)
+                                if (bUpdate)
                                 {   // update user properties
                                     string szMsg = "";
 
@@ -877,8 +877,8 @@ namespace SecManSrv
             double nBookMark;
             List<double> EmptyDBRecords = new List<double>();
             string strMstTableName = "";
-            Recordset rsSecStnCtrl = null;
-            Recordset rsOptics = null;
+            Recordset rsSlv = null;
+            Recordset rsMst = null;
             try
             {
                 string strTable = TableNames[lTableNo];
@@ -890,26 +890,26 @@ namespace SecManSrv
                 strMstTableName = strTableArray[0].Trim();
 
                 string strSQL = "SELECT * from " + strMstTableName + ";";
-                rsSecStnCtrl = new Recordset();
-                rsSecStnCtrl.CursorLocation = CursorLocationEnum.adUseClient;
-                rsSecStnCtrl.CursorType = CursorTypeEnum.adOpenKeyset;
-                rsSecStnCtrl.LockType = LockTypeEnum.adLockOptimistic;
-                rsSecStnCtrl.Open(strSQL, objSlvSecManDb.Connection, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, (int)CommandTypeEnum.adCmdUnspecified);
+                rsSlv = new Recordset();
+                rsSlv.CursorLocation = CursorLocationEnum.adUseClient;
+                rsSlv.CursorType = CursorTypeEnum.adOpenKeyset;
+                rsSlv.LockType = LockTypeEnum.adLockOptimistic;
+                rsSlv.Open(strSQL, objSlvSecManDb.Connection, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, (int)CommandTypeEnum.adCmdUnspecified);
                 
-                if ((rsSecStnCtrl.BOF == false) && (rsSecStnCtrl.EOF == false))
-                    rsSecStnCtrl.MoveFirst();
+                if ((rsSlv.BOF == false) && (rsSlv.EOF == false))
+                    rsSlv.MoveFirst();
 
-                rsOptics = new Recordset();
-                rsOptics.CursorLocation = CursorLocationEnum.adUseClient;
-                rsOptics.CursorType = CursorTypeEnum.adOpenKeyset;
-                rsOptics.LockType = LockTypeEnum.adLockOptimistic;
-                rsOptics.Open(strSQL, m_objMstSecManDb.Connection, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, (int)CommandTypeEnum.adCmdUnspecified);
-                if ((rsOptics.BOF == false) && (rsOptics.EOF == false))
-                    rsOptics.MoveFirst();
+                rsMst = new Recordset();
+                rsMst.CursorLocation = CursorLocationEnum.adUseClient;
+                rsMst.CursorType = CursorTypeEnum.adOpenKeyset;
+                rsMst.LockType = LockTypeEnum.adLockOptimistic;
+                rsMst.Open(strSQL, m_objMstSecManDb.Connection, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, (int)CommandTypeEnum.adCmdUnspecified);
+                if ((rsMst.BOF == false) && (rsMst.EOF == false))
+                    rsMst.MoveFirst();
 
                 // Tables whose column counts or names differ are not copied, and false is returned
                 // so the whole transaction rolls back.
-                if (CheckColumns(rsOptics, rsSecStnCtrl) == false)
+                if (CheckColumns(rsMst, rsSlv) == false)
                 {
                     m_objLog.LogMsg("Unable to deploy to the slave database '" + objSlvSecManDb.SecManDbUjxPath);
                     m_objLog.LogMsg("The master and slave databases contain different definitions of the table '" + strMstTableName);
@@ -930,61 +930,61 @@ namespace SecManSrv
 
                         sKeyFields.Add(strKeyField);
                     }
-                    rsOptics.Sort = strSort;
-                    rsSecStnCtrl.Sort = strSort;
+                    rsMst.Sort = strSort;
+                    rsSlv.Sort = strSort;
 
-                    while (rsOptics.EOF==false)
+                    while (rsMst.EOF==false)
                     {
                         // check to see if we are at the end of the database being updated
-                        if (rsSecStnCtrl.EOF == true)
+                        if (rsSlv.EOF == true)
                             nBookMark = double.NaN;
                         else
                         {
-                            nBookMark = rsSecStnCtrl.Bookmark;
+                            nBookMark = rsSlv.Bookmark;
                         }
 
                         bool bMatch = false;
 
                         // search for matching record in the database being updated
-                        while (rsSecStnCtrl.EOF == false)
+                        while (rsSlv.EOF == false)
                         {
-                            if (MatchingRecord(rsOptics, rsSecStnCtrl, sKeyFields) == true)
+                            if (MatchingRecord(rsMst, rsSlv, sKeyFields) == true)
                             {
                                 bMatch = true;
                                 break;
                             }
-                            rsSecStnCtrl.MoveNext();
+                            rsSlv.MoveNext();
                         }
 
                         // found a match
                         if (bMatch == true)
                         {
                             // delete the records that were skipped before the matching record
-                            if (rsSecStnCtrl.Bookmark != nBookMark)
+                            if (rsSlv.Bookmark != nBookMark)
                             {
-                                rsSecStnCtrl.MovePrevious();
-                                while (rsSecStnCtrl.Bookmark != nBookMark)
+                                rsSlv.MovePrevious();
+                                while (rsSlv.Bookmark != nBookMark)
                                 {
-                                    rsSecStnCtrl.Delete(AffectEnum.adAffectCurrent);
-                                    rsSecStnCtrl.MovePrevious();
+                                    rsSlv.Delete(AffectEnum.adAffectCurrent);
+                                    rsSlv.MovePrevious();
                                 }
-                                rsSecStnCtrl.Delete(AffectEnum.adAffectCurrent);
-                                rsSecStnCtrl.MoveNext();
+                                rsSlv.Delete(AffectEnum.adAffectCurrent);
+                                rsSlv.MoveNext();
                             }
 
                             // now update the record
-                            for (int kk = 0; kk < rsOptics.Fields.Count; kk++)
+                            for (int kk = 0; kk < rsMst.Fields.Count; kk++)
                             {
-                                if ((System.DBNull.Value.Equals(rsSecStnCtrl.Fields[kk].Value) && !System.DBNull.Value.Equals(rsOptics.Fields[kk].Value)) ||
-                                    (System.DBNull.Value.Equals(rsOptics.Fields[kk].Value) && !System.DBNull.Value.Equals(rsSecStnCtrl.Fields[kk].Value)) ||
-                                    (rsSecStnCtrl.Fields[kk].Value != rsOptics.Fields[kk].Value))
+                                if ((System.DBNull.Value.Equals(rsSlv.Fields[kk].Value) && !System.DBNull.Value.Equals(rsMst.Fields[kk].Value)) ||
+                                    (System.DBNull.Value.Equals(rsMst.Fields[kk].Value) && !System.DBNull.Value.Equals(rsSlv.Fields[kk].Value)) ||
+                                    (rsSlv.Fields[kk].Value != rsMst.Fields[kk].Value))
                                 {   // values are different - need to update the slave database record
-                                    rsSecStnCtrl.Fields[kk].Value = rsOptics.Fields[kk].Value;
+                                    rsSlv.Fields[kk].Value = rsMst.Fields[kk].Value;
                                 }
-                            } // for (int kk = 0; kk < rsOptics.Fields.Count; kk++)
+                            } // for (int kk = 0; kk < rsMst.Fields.Count; kk++)
 
-                            rsSecStnCtrl.Update(System.Type.Missing, System.Type.Missing);
-                            rsSecStnCtrl.MoveNext();
+                            rsSlv.Update(System.Type.Missing, System.Type.Missing);
+                            rsSlv.MoveNext();
                         }
                         else	// add to empty database records
                         {
@@ -994,18 +994,18 @@ namespace SecManSrv
                             // bookmark and added later.
                             if (!double.IsNaN(nBookMark))
                             {	// goto the record where we left off
-                                rsSecStnCtrl.Bookmark = nBookMark;
+                                rsSlv.Bookmark = nBookMark;
                             }
-                            EmptyDBRecords.Add(rsOptics.Bookmark);
+                            EmptyDBRecords.Add(rsMst.Bookmark);
                         }
-                        rsOptics.MoveNext();
-                    } // while (rsOptics.EOF==false)
+                        rsMst.MoveNext();
+                    } // while (rsMst.EOF==false)
 
-                    // Delete anything at the end of rsSecStnCtrl because the master does not have them.
-                    while (rsSecStnCtrl.EOF == false)
+                    // Delete anything at the end of rsSlv because the master does not have them.
+                    while (rsSlv.EOF == false)
                     {
-                        rsSecStnCtrl.Delete(AffectEnum.adAffectCurrent);
-                        rsSecStnCtrl.MoveNext();
+                        rsSlv.Delete(AffectEnum.adAffectCurrent);
+                        rsSlv.MoveNext();
                     }
 
                     // Check to see if there are empty records
@@ -1017,27 +1017,27 @@ namespace SecManSrv
                         for (int ii = 0; ii < EmptyDBRecords.Count; ii++)
                         {
                             // goto the record to be added
-                            rsOptics.Bookmark = EmptyDBRecords[ii];
-                            rsSecStnCtrl.AddNew(System.Type.Missing, System.Type.Missing);
-                            for (int jj = 0; jj < rsOptics.Fields.Count; jj++)
+                            rsMst.Bookmark = EmptyDBRecords[ii];
+                            rsSlv.AddNew(System.Type.Missing, System.Type.Missing);
+                            for (int jj = 0; jj < rsMst.Fields.Count; jj++)
                             {
-                                rsSecStnCtrl.Fields[jj].Value = rsOptics.Fields[jj].Value;
+                                rsSlv.Fields[jj].Value = rsMst.Fields[jj].Value;
                             }
-                            rsSecStnCtrl.Update(System.Type.Missing, System.Type.Missing);
+                            rsSlv.Update(System.Type.Missing, System.Type.Missing);
                         }
                     }
                 }
-                rsSecStnCtrl.Close();
-                rsOptics.Close();
+                rsSlv.Close();
+                rsMst.Close();
             }
             catch (Exception e)
             {
                 // Both recordsets are closed on error when they were created. False is returned so
                 // the caller rolls back.
-                if (rsSecStnCtrl!=null)
-                    rsSecStnCtrl.Close();
-                if (rsOptics!=null)
-                    rsOptics.Close();
+                if (rsSlv!=null)
+                    rsSlv.Close();
+                if (rsMst!=null)
+                    rsMst.Close();
                 retVal = false;
                 m_objLog.LogMsg("Error updating table " + strMstTableName + ": " + e.Message);
             }

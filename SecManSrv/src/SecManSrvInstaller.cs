@@ -79,11 +79,11 @@ namespace SecManSrv
     /// Desktop interaction is only set for LocalSystem, after the base install has created the
     /// service.
     /// </summary>
-    public override void Install(System.Collections.IDictionary stateServer)
+    public override void Install(System.Collections.IDictionary stateSaver)
     {
       try
       {
-        base.Install(stateServer);
+        base.Install(stateSaver);
         if (processInstaller.Account == ServiceAccount.LocalSystem)
         {
           //

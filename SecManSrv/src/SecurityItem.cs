@@ -28,14 +28,14 @@ namespace SecManSrv
             }
         }
 
-        public SecurityItem Get (int lIdx)
+        public SecurityItem Get (int iIdx)
         {
-            return m_SecurityItems[lIdx];
+            return m_SecurityItems[iIdx];
         }
 
-        public void Remove (int lIdx)
+        public void Remove (int iIdx)
         {
-            m_SecurityItems.RemoveAt(lIdx);
+            m_SecurityItems.RemoveAt(iIdx);
         }
 
 
@@ -65,12 +65,12 @@ namespace SecManSrv
         {
           get
           {
-            return m_lId;
+            return m_iId;
           }
 
           set
           {
-            m_lId = value;
+            m_iId = value;
           }
         }
 
@@ -206,7 +206,7 @@ namespace SecManSrv
         }
 
         private bool m_boolIsMaster;
-        private int m_lId;
+        private int m_iId;
         private bool m_boolEnabled;
         private string m_sType = "";
         private string m_sName = "";

@@ -76,14 +76,14 @@ namespace SecManSrv {
                         m_boolDownloads = m_objAutoDeploy.Update();
                         // The next run is measured from when this one finishes. For example, a
                         // rate of 15 schedules it 15 minutes later.
-                        m_dtAutoDeployUpdate = System.DateTime.Now.AddMinutes((double)m_objConfigXml.AutoDeployRate);
+                        m_dtAutoDeployUpdate = System.DateTime.Now.AddMinutes(m_objConfigXml.AutoDeployRate);
                     }
                 }
                 // Active directory
                 if (m_objConfigXml.ActiveDirectoryEnabled) {
                     if (AnyDatabaseChanged || System.DateTime.Now > m_dtActiveDirectoryUpdate) {
                         m_objActiveDirectoryUserGroups.Update(m_objConfigXml.ActiveDirectoryPreWindows2000);
-                        m_dtActiveDirectoryUpdate = System.DateTime.Now.AddMinutes((double)m_objConfigXml.ActiveDirectoryRate);
+                        m_dtActiveDirectoryUpdate = System.DateTime.Now.AddMinutes(m_objConfigXml.ActiveDirectoryRate);
                     }
                 }
                 m_tUpdate.Start();
