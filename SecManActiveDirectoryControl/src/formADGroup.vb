@@ -597,13 +597,13 @@ Public Class formADGroup
     Private Sub UpdateUsersInGroup()
 
         ' Get the current group selected
-        Dim objGuid As Object = cboGroups.SelectedItem
+        Dim objSelectedItem As Object = cboGroups.SelectedItem
         Dim kvp As KeyValuePair(Of Guid, String)
 
-        If objGuid Is Nothing Then
+        If objSelectedItem Is Nothing Then
             kvp = New KeyValuePair(Of Guid, String)
         Else
-            kvp = CType(objGuid, KeyValuePair(Of Guid, String))
+            kvp = CType(objSelectedItem, KeyValuePair(Of Guid, String))
         End If
 
         ' Display the users in this group
@@ -681,12 +681,12 @@ Public Class formADGroup
     ''' </summary>
     Public Sub SetDomain(ByVal sDomain As String)
 
-        Dim iDomain As Long
+        Dim iDomain As Integer
         Dim Domain As Domain
         For iDomain = 0 To cboDomain.Items.Count - 1
-            Domain = cboDomain.Items(CInt(iDomain))
+            Domain = cboDomain.Items(iDomain)
             If String.Compare(Domain.Name, Trim(sDomain), True) = 0 Then
-                cboDomain.SelectedIndex = CInt(iDomain)
+                cboDomain.SelectedIndex = iDomain
                 Exit For
             End If
         Next iDomain

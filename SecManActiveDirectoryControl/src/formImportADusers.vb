@@ -363,9 +363,9 @@ Public Class formImportADusers
     ''' Returns the selected target group name, or Nothing when no item is selected.
     ''' </summary>
     Public Function ImportToGroupName() As String
-      Dim iSelectedGroup As String
-      iSelectedGroup = CType(Me.txtSecurityManagerGroup.SelectedItem, String)
-      Return iSelectedGroup
+      Dim sSelectedGroup As String
+      sSelectedGroup = CType(Me.txtSecurityManagerGroup.SelectedItem, String)
+      Return sSelectedGroup
     End Function
 
     ' These functionas relate to the Active Directory Account import component
@@ -434,11 +434,11 @@ Public Class formImportADusers
     ''' string calls bind late.
     ''' </summary>
     Private Function GetFullNameFromPath(ByVal sPath) As String
-      Dim sCharIndex As Integer
+      Dim iCharIndex As Integer
       GetFullNameFromPath = sPath.Remove(0, 3)
-      sCharIndex = GetFullNameFromPath.IndexOf(",OU=")
-      If sCharIndex >= 0 Then
-        GetFullNameFromPath = GetFullNameFromPath.Remove(sCharIndex)
+      iCharIndex = GetFullNameFromPath.IndexOf(",OU=")
+      If iCharIndex >= 0 Then
+        GetFullNameFromPath = GetFullNameFromPath.Remove(iCharIndex)
       End If
       GetFullNameFromPath = GetFullNameFromPath.Replace("\", "")
 
@@ -796,7 +796,6 @@ Public Class formImportADusers
 
         For Each Row In tempDt.Rows
           ' Add the User's FullName and UserName (for Security Manager) to the appropriate array.
-          Dim saThisRow(1) As String
           strUsers(thisRowIndex, 0) = CType(Row("Full Name"), String)
           strUsers(thisRowIndex, 1) = CType(Row("User Id"), String)
           thisRowIndex += 1
@@ -889,8 +888,6 @@ Public Class formImportADusers
 
             If tempIndex >= 0 Then
               accountNameAtTrimmed = accountNameAtTrimmed.Remove(tempIndex)
-            Else
-              accountNameAtTrimmed = accountNameAtTrimmed
             End If
 
             ' Trim the remaining text.
@@ -975,8 +972,7 @@ Public Class formImportADusers
       ' Remove any selected Rows from the dataGridViewUsersToImport.
 
       ' Temp datatable for the purpose of removing the selected rows. The datagridview is slower and prevents auto enumeration.
-      Dim tempDtSelected As New DataTable
-      Dim dtTemp As New DataTable
+      Dim tempDtSelected As DataTable
       ' Fill the temp datatable with the current source from the datagridview.
       tempDtSelected = CType(Me.dataGridViewUsersToImport.DataSource, DataTable)
 
